@@ -12,11 +12,9 @@ Public Class SearchColumnCollectionEditor
 
 
 	' Properties
-	Protected ReadOnly Property CreateCollectionItemType() As System.Type
-		Get
-			Return GetType(SearchColumn)
-		End Get
-	End Property
+	Protected Overrides Function CreateCollectionItemType() As System.Type
+		Return GetType(SearchColumn)
+	End Function
 
 End Class
 

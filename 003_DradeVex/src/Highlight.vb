@@ -472,15 +472,15 @@ Public Property TranslateToHTML() As Boolean
     Private Function Encrypt(ByVal toEncrypt As String, ByVal key As String) As String
 
         Dim bin() As Byte
-        Dim enc As Security.Cryptography.ICryptoTransform
+        Dim enc As System.Security.Cryptography.ICryptoTransform
         Dim outString As String
-        Dim des3 As New Security.Cryptography.TripleDESCryptoServiceProvider
+        Dim des3 As New System.Security.Cryptography.TripleDESCryptoServiceProvider
         Dim vKey As Byte()
-        Dim md5 As New Security.Cryptography.MD5CryptoServiceProvider
+        Dim md5 As New System.Security.Cryptography.MD5CryptoServiceProvider
         vKey = md5.ComputeHash(System.Text.Encoding.ASCII.GetBytes(key))
         md5 = Nothing
         des3.Key = vKey
-        des3.Mode = Security.Cryptography.CipherMode.ECB
+        des3.Mode = System.Security.Cryptography.CipherMode.ECB
         bin = System.Text.Encoding.ASCII.GetBytes(toEncrypt)
         enc = des3.CreateEncryptor()
         outString = Convert.ToBase64String(enc.TransformFinalBlock(bin, 0, bin.Length))

@@ -67,13 +67,13 @@ Public Class WebForm1
         search.SearchColumns = "Song_Name, Writer, Album_Name, Lyrics"
 
         If cboTypeOfSearch.SelectedItem.Text = "All Words" Then
-            search.TypeOfSearch = DradeVex.WebSearchControl.enuTypeOfSearch.BooleanSearch
+            search.TypeOfSearch = DradeVex.WebSearchControl.enuTypeOfSearch.AllWords
         ElseIf cboTypeOfSearch.SelectedItem.Text = "Any Word" Then
-            search.TypeOfSearch = DradeVex.WebSearchControl.enuTypeOfSearch.AnyWordSearch
+            search.TypeOfSearch = DradeVex.WebSearchControl.enuTypeOfSearch.AnyWord
         ElseIf cboTypeOfSearch.SelectedItem.Text = "Exact Phrase" Then
             search.TypeOfSearch = DradeVex.WebSearchControl.enuTypeOfSearch.ExactPhrase
         ElseIf cboTypeOfSearch.SelectedItem.Text = "Boolean Expression" Then
-            search.TypeOfSearch = DradeVex.WebSearchControl.enuTypeOfSearch.SimpleBoolean
+            search.TypeOfSearch = DradeVex.WebSearchControl.enuTypeOfSearch.Expression
         End If
 
         WhatAlbums = Convert.ToInt32(cboAlbums.SelectedValue.ToString)

@@ -70,14 +70,14 @@ Namespace Global.System.Data.OleDb
             End Set
         End Property
 
-        ' Like Jet's, a failing query's error names the query.
+        ' Like Jet's, a failing query's error quotes the query (the error page shows no inner exception).
         Public Function Fill(ByVal Table As DataTable) As Integer
             Try
                 Using Adapter As New SqliteDataAdapter(_SelectCommand.CommandText, _SelectCommand.Connection.Connection)
                     Return Adapter.Fill(Table)
                 End Using
             Catch ex As SqliteException
-                Throw New InvalidOperationException(ex.Message & " in query '" & _SelectCommand.CommandText & "'", ex)
+                Throw New InvalidOperationException(ex.Message & " in query '" & _SelectCommand.CommandText & "'")
             End Try
         End Function
 

@@ -604,7 +604,7 @@ Public Class WebSearchControl
 
     ' Adds new Search Term to collection.
     Private Function AddSearchTerm(ByVal SearchTerm As String) As Boolean
-        If _SearchTermsArray.BinarySearch(SearchTerm) < 0 Then
+        If Not _SearchTermsArray.Contains(SearchTerm.ToLower) Then
             _SearchTermsArray.Add(SearchTerm.ToLower)
             Return True
         Else

@@ -581,7 +581,7 @@ End Class
                                     sMarkedText.Append("font-name:" + HighLightWords(iNum2).FontName + ";")
                                 End If
                                 If Not HighLightWords(iNum2).FontSize = "" Then
-                                    sMarkedText.Append("font-size=""" + HighLightWords(iNum2).FontSize + ";")
+                                    sMarkedText.Append("font-size:" + HighLightWords(iNum2).FontSize + ";")
                                 End If
                                 sMarkedText.Append(""">")
 

@@ -50,6 +50,13 @@ Public Class NET2SearchTests
     End Sub
 
     <Fact>
+    Public Sub NotBeforeABracketNegatesItInEveryColumn()
+        Dim Search As WebSearchControl = NewSearch("Song_Name, Lyrics")
+        Search.TypeOfSearch = W.enuTypeOfSearch.Expression
+        Assert.Equal("( NOT ( song_name LIKE '%rain%' OR song_name LIKE '%dust%' ) ) OR ( NOT ( lyrics LIKE '%rain%' OR lyrics LIKE '%dust%' ) )", Clause(Search, "NOT (rain OR dust)"))
+    End Sub
+
+    <Fact>
     Public Sub ExpressionKeywordsDefaultOperatorAndSpecialCharacters()
         Dim Search As WebSearchControl = NewSearch("Lyrics")
         Search.TypeOfSearch = W.enuTypeOfSearch.Expression

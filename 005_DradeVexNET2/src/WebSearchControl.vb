@@ -1806,7 +1806,6 @@ Public Class WebSearchControl
                                     If NotOperatorExists Then StringBuilder2Array(k) = StringBuilder2Array(k) & " NOT"
                                     StringBuilder2Array(k) = StringBuilder2Array(k) & " ("
                                     StringBuilder2ArrayStart(k) = True
-                                    NotOperatorExists = False
                                     CurrentOperatorArray(k) = enuCurrentOperator.Disabled
                                 ElseIf BracketsArray(k) > 0 Then
                                     BracketsArray(k) = BracketsArray(k) - 1
@@ -1829,6 +1828,7 @@ Public Class WebSearchControl
                                     CurrentOperatorArray(k) = _DefaultOperator
                                 End If
                             Next
+                            NotOperatorExists = False
                         End If
                         ' Trunckated (:) char.
                         ' Backslash is used to escape that char. (\:)

@@ -1649,9 +1649,6 @@ Public Class WebSearchControl
                         ElseIf Quote Then
                             StringBuilder2 &= SearchExpressionCharArray(j)
                         ElseIf _UseSpecialCharacters Then
-                            For k = 0 To _SearchColumnsNameArray.Count - 1
-                                CurrentOperatorArray(k) = enuCurrentOperator.AND
-                            Next
                             StringBuilder2 = StringBuilder2.Trim
                             If StringBuilder2.ToUpper = _KeywordAND.ToUpper Then
                                 StringBuilder2 = ""
@@ -1680,6 +1677,10 @@ Public Class WebSearchControl
                                     NotOperatorExists = False
                                 End If
                             End If
+                            StringBuilder2 = ""
+                            For k = 0 To _SearchColumnsNameArray.Count - 1
+                                CurrentOperatorArray(k) = enuCurrentOperator.AND
+                            Next
                         Else
                             StringBuilder2 &= SearchExpressionCharArray(j)
                         End If
@@ -1726,6 +1727,7 @@ Public Class WebSearchControl
                                     AddSearchTerm(StringBuilder2)
                                 End If
                             End If
+                            StringBuilder2 = ""
                             NotOperatorExists = True
                         End If
                         ' Pipe char. OR operator.

@@ -19,7 +19,7 @@ Public Class NET2SearchTests
     <Fact>
     Public Sub WhereClauseOfTheBoxTextAndItsSearchTerms()
         Dim Search As WebSearchControl = NewSearch("Song_Name, Lyrics")
-        Search.Text = "Rain dust rain"
+        Search.Text = "Rain dust" & vbCrLf & "rain"
         Assert.Equal(" (  song_name LIKE '%Rain%' AND song_name LIKE '%dust%' AND song_name LIKE '%rain%' )  OR  (  lyrics LIKE '%Rain%' AND lyrics LIKE '%dust%' AND lyrics LIKE '%rain%' ) ", Search.getWhereClause())
         Assert.Equal(New String() {"rain", "dust"}, Search.getSearchTerms())
         Assert.Equal("rain" & Chr(13) & "dust", Search.getSearchTermsString())

@@ -1441,7 +1441,7 @@ Public Class WebSearchControl
                 Else
                     For j = 0 To _SearchColumnsNameArray.Count - 1
                         StringBuilder = ""
-                        SearchExpressionStringArray = SearchExpression.Split(" ")
+                        SearchExpressionStringArray = LocalSearchString.Split(" ")
                         ColumnName = "*"
                         StringBuilder2Start = False
                         iCount = 0

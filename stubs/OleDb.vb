@@ -9,7 +9,6 @@ Imports Mono.Data.Sqlite
 Namespace Global.System.Data.OleDb
 
     Public Class OleDbConnection
-        Implements IDisposable
 
         Private _ConnectionString As String = ""
         Friend Connection As SqliteConnection
@@ -37,7 +36,7 @@ Namespace Global.System.Data.OleDb
             If Connection IsNot Nothing Then Connection.Close()
         End Sub
 
-        Public Sub Dispose() Implements IDisposable.Dispose
+        Public Sub Dispose()
             If Connection IsNot Nothing Then Connection.Dispose()
             Connection = Nothing
         End Sub
@@ -57,7 +56,6 @@ Namespace Global.System.Data.OleDb
     End Class
 
     Public Class OleDbDataAdapter
-        Implements IDisposable
 
         Private _SelectCommand As OleDbCommand
 
@@ -81,7 +79,7 @@ Namespace Global.System.Data.OleDb
             End Try
         End Function
 
-        Public Sub Dispose() Implements IDisposable.Dispose
+        Public Sub Dispose()
         End Sub
 
     End Class

@@ -106,6 +106,12 @@ Public Class NET2SearchTests
         Assert.Equal("( lyrics LIKE '%ro?d%' AND lyrics LIKE '%5\%\_x%' )", Clause(Search, "ro?d 5%_x"))
         Search.WhereToSearch = W.enuWhereToSearch.ExactRecord
         Assert.Equal("( lyrics LIKE 'rain' )", Clause(Search, "rain"))
+        Search.WhereToSearch = W.enuWhereToSearch.BeginningOfRecord
+        Assert.Equal("( lyrics LIKE 'rain%' )", Clause(Search, "rain"))
+        Search.WhereToSearch = W.enuWhereToSearch.EndOfRecord
+        Assert.Equal("( lyrics LIKE '%rain' )", Clause(Search, "rain"))
+        Search.SQLSyntax = W.enuSQLSyntax.MSAccessSQL
+        Assert.Equal("( lyrics LIKE '*rain' )", Clause(Search, "rain"))
     End Sub
 
     <Fact>

@@ -1126,11 +1126,11 @@ Public Class WebSearchControl
         If strReturn = "" Then Return ""
         If _SQLSyntax = enuSQLSyntax.ANSIStandardSQL Or _SQLSyntax = enuSQLSyntax.MySQLWithLikeKeyword Or _SQLSyntax = enuSQLSyntax.MSSQLWithLikeKeyword Or _SQLSyntax = enuSQLSyntax.OracleWithLikeKeyword Then
             ' Use wild cards in aninsi sql syntax 
-            If _WhereToSearch = enuWhereToSearch.BeginningOfRecord Then
+            If _WhereToSearch = enuWhereToSearch.EndOfRecord Then
                 If Not strReturn.StartsWith("%") Then
                     strReturn = "%" & strReturn
                 End If
-            ElseIf _WhereToSearch = enuWhereToSearch.EndOfRecord Then
+            ElseIf _WhereToSearch = enuWhereToSearch.BeginningOfRecord Then
                 If Not strReturn.EndsWith("%") Then
                     strReturn = strReturn & "%"
                 End If
@@ -1144,11 +1144,11 @@ Public Class WebSearchControl
             End If
         ElseIf _SQLSyntax = enuSQLSyntax.MSAccessSQL Then
             ' Use wild cards in ms access syntax
-            If _WhereToSearch = enuWhereToSearch.BeginningOfRecord Then
+            If _WhereToSearch = enuWhereToSearch.EndOfRecord Then
                 If Not strReturn.StartsWith("*") Then
                     strReturn = "*" & strReturn
                 End If
-            ElseIf _WhereToSearch = enuWhereToSearch.EndOfRecord Then
+            ElseIf _WhereToSearch = enuWhereToSearch.BeginningOfRecord Then
                 If Not strReturn.EndsWith("*") Then
                     strReturn = strReturn & "*"
                 End If

@@ -86,6 +86,14 @@ Public Class NET2SearchTests
     End Sub
 
     <Fact>
+    Public Sub MSSQLFullTextExactPhraseKeepsItsSpaces()
+        Dim Search As WebSearchControl = NewSearch("Lyrics")
+        Search.SQLSyntax = W.enuSQLSyntax.MSSQLFullTextSearch
+        Search.TypeOfSearch = W.enuTypeOfSearch.ExactPhrase
+        Assert.Equal("( CONTAINS(lyrics, '""rain dust""') )", Clause(Search, "rain dust"))
+    End Sub
+
+    <Fact>
     Public Sub ColumnsFilterAndWhatColumns()
         Dim Search As WebSearchControl = NewSearch("Song_Name, Lyrics")
         Assert.Equal("( lyrics LIKE '%rain%' AND lyrics LIKE '%dust%' )", Clause(Search, "lyrics:rain dust"))

@@ -1516,7 +1516,7 @@ Public Class WebSearchControl
                     For j = 0 To _SearchColumnsNameArray.Count - 1
                         StringBuilder = ""
                         StringBuilder2Start = False
-                        WhereClausePartTerm = GetValidWordString(LocalSearchString, Quote)
+                        WhereClausePartTerm = GetValidWordString(LocalSearchString, True)
                         If WhereClausePartTerm <> "" And Not IsNoiseWord(LocalSearchString) And LocalSearchString.Length >= _MinSearchWordLength Then
                             If _TypeOfSearch = enuTypeOfSearch.ExactPhrase Then
                                 NotOperatorExists = False

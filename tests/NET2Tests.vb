@@ -42,6 +42,7 @@ Public Class NET2SearchTests
     <InlineData("rain AND (dust OR ""tin roof"") -spring", "( lyrics LIKE '%rain%' AND ( lyrics LIKE '%dust%' OR lyrics LIKE '%tin roof%' ) AND lyrics NOT LIKE '%spring%' )")>
     <InlineData("rain +dust |road", "( lyrics LIKE '%rain%' AND lyrics LIKE '%dust%' OR lyrics LIKE '%road%' )")>
     <InlineData("rain+dust-road", "( lyrics LIKE '%rain%' AND lyrics LIKE '%dust%' AND lyrics NOT LIKE '%road%' )")>
+    <InlineData("rain|dust", "( lyrics LIKE '%rain%' OR lyrics LIKE '%dust%' )")>
     <InlineData("NOT rain", "( lyrics NOT LIKE '%rain%' )")>
     <InlineData("a\+b\-c rain", "( lyrics LIKE '%a+b-c%' AND lyrics LIKE '%rain%' )")>
     Public Sub ExpressionOperatorsBracketsPhrasesAndEscapes(ByVal Expression As String, ByVal Expected As String)

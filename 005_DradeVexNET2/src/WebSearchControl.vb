@@ -1641,8 +1641,8 @@ Public Class WebSearchControl
                             StringBuilder2 = ""
                         End If
                         DoubleBackslash = False
-                        ' Plus char. AND operator.
-                    ElseIf SearchExpressionCharArray(j) = "+" Then
+                        ' Plus char. AND operator. Pipe char. OR operator.
+                    ElseIf SearchExpressionCharArray(j) = "+" Or SearchExpressionCharArray(j) = "|" Then
                         If DoubleBackslash Then
                             StringBuilder2 &= SearchExpressionCharArray(j)
                             DoubleBackslash = False
@@ -1679,7 +1679,11 @@ Public Class WebSearchControl
                             End If
                             StringBuilder2 = ""
                             For k = 0 To _SearchColumnsNameArray.Count - 1
-                                CurrentOperatorArray(k) = enuCurrentOperator.AND
+                                If SearchExpressionCharArray(j) = "+" Then
+                                    CurrentOperatorArray(k) = enuCurrentOperator.AND
+                                Else
+                                    CurrentOperatorArray(k) = enuCurrentOperator.OR
+                                End If
                             Next
                         Else
                             StringBuilder2 &= SearchExpressionCharArray(j)
@@ -1729,19 +1733,6 @@ Public Class WebSearchControl
                             End If
                             StringBuilder2 = ""
                             NotOperatorExists = True
-                        End If
-                        ' Pipe char. OR operator.
-                    ElseIf SearchExpressionCharArray(j) = "|" Then
-                        If DoubleBackslash Then
-                            StringBuilder2 &= SearchExpressionCharArray(j)
-                            DoubleBackslash = False
-                        ElseIf _UseSpecialCharacters = True And Quote = False Then
-                            For k = 0 To _SearchColumnsNameArray.Count - 1
-                                CurrentOperatorArray(k) = enuCurrentOperator.OR
-                            Next
-                            StringBuilder2 = StringBuilder2.Trim
-                        Else
-                            StringBuilder2 &= SearchExpressionCharArray(j)
                         End If
                         ' Backslash char.
                     ElseIf SearchExpressionCharArray(j) = "\" Then

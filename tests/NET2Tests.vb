@@ -132,6 +132,10 @@ Public Class NET2SearchTests
         Assert.Equal(New String() {"rain"}, Search.getSearchTerms())
         Search.MaxSearchWordsNumber = 0
         Assert.Equal(" 2 = 1 ", Search.getWhereClause("rain"))
+        Search.MaxSearchWordsNumber = 2
+        Assert.Equal("( lyrics LIKE '%rain%' AND lyrics LIKE '%dust%' )", Clause(Search, "rain dust road sky"))
+        Search.TypeOfSearch = W.enuTypeOfSearch.Expression
+        Assert.Equal("( lyrics LIKE '%rain%' AND lyrics LIKE '%dust%' )", Clause(Search, "rain dust road sky"))
     End Sub
 
     <Theory>

@@ -1430,6 +1430,7 @@ Public Class WebSearchControl
                                 End If
                                 ' Add the term to search terms collection
                                 AddSearchTerm(SearchExpressionStringArray(j))
+                                iCount = iCount + 1
                                 StringBuilder &= WhereClausePartTerm
                                 iWordsCount = iWordsCount + 1
                             End If
@@ -1494,6 +1495,7 @@ Public Class WebSearchControl
                                     StringBuilder &= WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(j), False, CurrentOperator, NotOperatorExists, iWordsCount)
 
                                     AddSearchTerm(SearchExpressionStringArray(k))
+                                    iCount = iCount + 1
                                     StringBuilder2Start = True
                                 End If
                             End If
@@ -1578,6 +1580,7 @@ Public Class WebSearchControl
                                             End If
                                         Next
                                         AddSearchTerm(StringBuilder2)
+                                        iCount = iCount + 1
                                         NotOperatorExists = False
                                     End If
                                 End If
@@ -1634,6 +1637,7 @@ Public Class WebSearchControl
                                     End If
                                 Next
                                 AddSearchTerm(StringBuilder2)
+                                iCount = iCount + 1
                                 NotOperatorExists = False
                             End If
                             StringBuilder2 = ""
@@ -1674,6 +1678,7 @@ Public Class WebSearchControl
                                         End If
                                     Next
                                     AddSearchTerm(StringBuilder2)
+                                    iCount = iCount + 1
                                     NotOperatorExists = False
                                 End If
                             End If
@@ -1729,6 +1734,7 @@ Public Class WebSearchControl
                                         End If
                                     Next
                                     AddSearchTerm(StringBuilder2)
+                                    iCount = iCount + 1
                                 End If
                             End If
                             StringBuilder2 = ""
@@ -1784,6 +1790,7 @@ Public Class WebSearchControl
                                         End If
                                     Next
                                     AddSearchTerm(StringBuilder2)
+                                    iCount = iCount + 1
                                     StringBuilder2 = ""
                                 End If
                             End If
@@ -1866,6 +1873,7 @@ Public Class WebSearchControl
                                     End If
                                 Next
                                 AddSearchTerm(StringBuilder2)
+                                iCount = iCount + 1
                             End If
                         End If
                         ' Regular char.

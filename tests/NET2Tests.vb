@@ -43,6 +43,7 @@ Public Class NET2SearchTests
     <InlineData("rain +dust |road", "( lyrics LIKE '%rain%' AND lyrics LIKE '%dust%' OR lyrics LIKE '%road%' )")>
     <InlineData("rain+dust-road", "( lyrics LIKE '%rain%' AND lyrics LIKE '%dust%' AND lyrics NOT LIKE '%road%' )")>
     <InlineData("rain|dust", "( lyrics LIKE '%rain%' OR lyrics LIKE '%dust%' )")>
+    <InlineData("-rain(dust)", "( lyrics NOT LIKE '%rain%' AND ( lyrics LIKE '%dust%' ) )")>
     <InlineData("NOT rain", "( lyrics NOT LIKE '%rain%' )")>
     <InlineData("a\+b\-c rain", "( lyrics LIKE '%a+b-c%' AND lyrics LIKE '%rain%' )")>
     Public Sub ExpressionOperatorsBracketsPhrasesAndEscapes(ByVal Expression As String, ByVal Expected As String)
@@ -136,6 +137,7 @@ Public Class NET2SearchTests
         Assert.Equal("( lyrics LIKE '%rain%' AND lyrics LIKE '%dust%' )", Clause(Search, "rain dust road sky"))
         Search.TypeOfSearch = W.enuTypeOfSearch.Expression
         Assert.Equal("( lyrics LIKE '%rain%' AND lyrics LIKE '%dust%' )", Clause(Search, "rain dust road sky"))
+        Assert.Equal("( lyrics LIKE '%rain%' AND ( lyrics LIKE '%dust%' ) )", Clause(Search, "rain the(dust)"))
     End Sub
 
     <Theory>

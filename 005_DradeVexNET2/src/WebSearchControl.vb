@@ -1787,13 +1787,15 @@ Public Class WebSearchControl
                                             iWordsCount = iWordsCount + 1
                                             StringBuilder2Array(k) = StringBuilder2Array(k) & WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(k), False, CurrentOperatorArray(k), NotOperatorExists, iWordsCount)
                                             StringBuilder2ArrayStart(k) = False
+                                            CurrentOperatorArray(k) = _DefaultOperator
                                         End If
                                     Next
                                     AddSearchTerm(StringBuilder2)
                                     iCount = iCount + 1
-                                    StringBuilder2 = ""
+                                    NotOperatorExists = False
                                 End If
                             End If
+                            StringBuilder2 = ""
                             For k = 0 To _SearchColumnsNameArray.Count - 1
                                 If SearchExpressionCharArray(j) = "(" Then
                                     BracketsArray(k) = BracketsArray(k) + 1

@@ -96,6 +96,14 @@ Public Class NET2SearchTests
     End Sub
 
     <Fact>
+    Public Sub MySQLFullTextAnyWordLeavesEachTermOptional()
+        Dim Search As WebSearchControl = NewSearch("Song_Name, Lyrics")
+        Search.SQLSyntax = W.enuSQLSyntax.MySQLFullTextSearch
+        Search.TypeOfSearch = W.enuTypeOfSearch.AnyWord
+        Assert.Equal("MATCH(song_name, lyrics) AGAINST ('rain, dust' IN BOOLEAN MODE)", Clause(Search, "rain dust"))
+    End Sub
+
+    <Fact>
     Public Sub ColumnsFilterAndWhatColumns()
         Dim Search As WebSearchControl = NewSearch("Song_Name, Lyrics")
         Assert.Equal("( lyrics LIKE '%rain%' AND lyrics LIKE '%dust%' )", Clause(Search, "lyrics:rain dust"))

@@ -532,7 +532,7 @@ Public ReadOnly Property LastMessage() As String
 #Region "Private Functions"
     Private Function AddSearchTerm(ByVal Term As String) As Boolean
         Dim varIndex As Integer
-        varIndex = alSearchTermsArray.BinarySearch(Term)
+        varIndex = alSearchTermsArray.IndexOf(Term.ToLower)
         If varIndex >= 0 Then
             'Already exist
             Return False
@@ -1301,7 +1301,7 @@ Public ReadOnly Property LastMessage() As String
         If blnUseColumnsFilter Then
             If Term.IndexOf(":") > 0 Then
                 j = Term.IndexOf(":")
-                If Term.Substring(j - 1) <> "\" Then
+                If Term.Substring(j - 1, 1) <> "\" Then
                     Column = Term.Substring(0, j)
                     Term = Term.Substring(j + 1, Term.Length - j - 1)
                     Column = Column.Trim()
@@ -1451,7 +1451,7 @@ Public ReadOnly Property LastMessage() As String
                         If blnUseColumnsFilter Then
                             If arrSearchTerms(k).IndexOf(":") > 0 Then
                                 intCoutnCaseNumber = arrSearchTerms(k).IndexOf(":")
-                                If (arrSearchTerms(k).Substring(intCoutnCaseNumber - 1) <> "\") Then
+                                If (arrSearchTerms(k).Substring(intCoutnCaseNumber - 1, 1) <> "\") Then
                                     strColumn = arrSearchTerms(k).Substring(0, intCoutnCaseNumber)
                                     arrSearchTerms(k) = arrSearchTerms(k).Substring(intCoutnCaseNumber + 1, arrSearchTerms(k).Length - intCoutnCaseNumber - 1)
                                     strColumn = strColumn.Trim()
@@ -1487,10 +1487,9 @@ Public ReadOnly Property LastMessage() As String
                                 If enuTypeOfSearchVariable = enuTypeOfSearch.AllWords Or _
                                 enuTypeOfSearchVariable = enuTypeOfSearch.NotContainAllWords Then
                                     strTemp2 = strTemp2 & "+"
-                                Else
-                                    strTemp2 = strTemp2 & "-"
-                                End If ' If there is no AND, NOT, OR, +, -, there will be no matches!
+                                End If ' A term without + is optional: a row with any of them matches
                                 AddSearchTerm(arrSearchTerms(j))
+                                intSearchWordsCount = intSearchWordsCount + 1
                                 'Adds term
                                 strTemp2 = strTemp2 & strTerm
                                 intNestedNum = intNestedNum + 1
@@ -1519,7 +1518,7 @@ Public ReadOnly Property LastMessage() As String
                             If blnUseColumnsFilter Then
                                 If arrSearchTerms(k).IndexOf(":") > 0 Then
                                     intCoutnCaseNumber = arrSearchTerms(k).IndexOf(":")
-                                    If (arrSearchTerms(k).Substring(intCoutnCaseNumber - 1) <> "\") Then
+                                    If (arrSearchTerms(k).Substring(intCoutnCaseNumber - 1, 1) <> "\") Then
                                         strColumn = arrSearchTerms(k).Substring(0, intCoutnCaseNumber)
                                         arrSearchTerms(k) = arrSearchTerms(k).Substring(intCoutnCaseNumber + 1, arrSearchTerms(k).Length - intCoutnCaseNumber - 1)
                                         strColumn = strColumn.Trim()
@@ -1574,6 +1573,7 @@ Public ReadOnly Property LastMessage() As String
                                 intNestedNum = intNestedNum + 1
                                 strTemp2 = strTemp2 & createQueryFromTerms(strTerm, CStr(arrSearchColumns(j)), False, enuCurrentOperatorVariable, blnIsNOTCondition, intNestedNum)
                                 AddSearchTerm(arrSearchTerms(k))
+                                intSearchWordsCount = intSearchWordsCount + 1
                                 blnHasElements = True
                             End If
                         End If
@@ -1609,7 +1609,7 @@ Public ReadOnly Property LastMessage() As String
                 '2. Is not noise word
                 '3. Notably in phrase term length must be more than 1, counting spaces
 
-                If Not strTerm = "" And Not IsNoiseWord(arrSearchTerms(k)) And strWhere.Length >= intMinSearchWordLength Then
+                If Not strTerm = "" And Not IsNoiseWord(strWhere) And strWhere.Length >= intMinSearchWordLength Then
                     If enuTypeOfSearchVariable = enuTypeOfSearch.ExactPhrase Then
                         blnIsNOTCondition = False
                     Else
@@ -1687,6 +1687,7 @@ Public ReadOnly Property LastMessage() As String
                                         End If
                                     Next 'k
                                     AddSearchTerm(strLongTerm)
+                                    intSearchWordsCount = intSearchWordsCount + 1
                                     blnIsNOTCondition = False
                                 End If
                             End If
@@ -1749,6 +1750,7 @@ Public ReadOnly Property LastMessage() As String
                                 End If
                             Next 'k
                             AddSearchTerm(strLongTerm)
+                            intSearchWordsCount = intSearchWordsCount + 1
                             blnIsNOTCondition = False
                         End If
                         strLongTerm = ""
@@ -1800,6 +1802,7 @@ Public ReadOnly Property LastMessage() As String
                                     End If
                                 Next
                                 AddSearchTerm(strLongTerm)
+                                intSearchWordsCount = intSearchWordsCount + 1
                                 blnIsNOTCondition = False
                             End If
                         End If
@@ -1859,6 +1862,7 @@ Public ReadOnly Property LastMessage() As String
                                     End If
                                 Next
                                 AddSearchTerm(strLongTerm)
+                                intSearchWordsCount = intSearchWordsCount + 1
                             End If
                         End If
                         blnIsNOTCondition = True
@@ -1932,6 +1936,7 @@ Public ReadOnly Property LastMessage() As String
                                     End If
                                 Next
                                 AddSearchTerm(strLongTerm)
+                                intSearchWordsCount = intSearchWordsCount + 1
                                 strLongTerm = ""
                             End If
                         End If
@@ -1955,15 +1960,17 @@ Public ReadOnly Property LastMessage() As String
                                 intBracketsStack(k) = intBracketsStack(k) - 1
                                 'Are we in first searched term in query part? If first term, remove parts of query like OR, NOT
                                 If blnSearchTermsQueriesOperators(k) Then
-                                    strSearchTermsQueries(k).TrimEnd()
-                                    strSearchTermsQueries(k).TrimEnd("("c)
+                                    ' The open bracket is already in strTempQuery: take it back from there
+                                    strSearchTermsQueries(k) = strTempQuery(k).TrimEnd()
+                                    strTempQuery(k) = ""
+                                    strSearchTermsQueries(k) = strSearchTermsQueries(k).TrimEnd("("c).TrimEnd()
                                     If strSearchTermsQueries(k).EndsWith(" NOT") Then
-                                        strSearchTermsQueries(k) = strSearchTermsQueries(k).Substring(0, strSearchTermsQueries(k).Length - 5)
+                                        strSearchTermsQueries(k) = strSearchTermsQueries(k).Substring(0, strSearchTermsQueries(k).Length - 4)
                                     End If
                                     If strSearchTermsQueries(k).EndsWith(" AND") Then
-                                        strSearchTermsQueries(k) = strSearchTermsQueries(k).Substring(0, strSearchTermsQueries(k).Length - 5)
-                                    ElseIf strSearchTermsQueries(k).EndsWith(" OR") Then
                                         strSearchTermsQueries(k) = strSearchTermsQueries(k).Substring(0, strSearchTermsQueries(k).Length - 4)
+                                    ElseIf strSearchTermsQueries(k).EndsWith(" OR") Then
+                                        strSearchTermsQueries(k) = strSearchTermsQueries(k).Substring(0, strSearchTermsQueries(k).Length - 3)
                                     End If
                                 Else
                                     strSearchTermsQueries(k) = strSearchTermsQueries(k) & " )"
@@ -2025,6 +2032,7 @@ Public ReadOnly Property LastMessage() As String
                                 End If
                             Next
                             AddSearchTerm(strLongTerm)
+                            intSearchWordsCount = intSearchWordsCount + 1
                         End If
 
                     End If

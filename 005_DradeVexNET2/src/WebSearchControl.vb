@@ -1425,9 +1425,7 @@ Public Class WebSearchControl
                                 End If
                                 If _TypeOfSearch = enuTypeOfSearch.AllWords Or _TypeOfSearch = enuTypeOfSearch.NotContainAllWords Then
                                     StringBuilder &= "+"
-                                Else
-                                    StringBuilder &= "-"
-                                End If
+                                End If ' A term without + is optional: a row with any of them matches
                                 ' Add the term to search terms collection
                                 AddSearchTerm(SearchExpressionStringArray(j))
                                 iCount = iCount + 1

@@ -34,15 +34,15 @@ Public Class DradeVexTests
     <Fact>
     Public Sub NoiseWordsAreMatchedInAnyCase()
         Dim Search As New WebSearchControl()
-        Search.AddNoiseWord("The")
-        Search.AddNoiseWord("of")
-        Assert.True(Search.IsNoiseWord("THE"))
+        Assert.True(Search.IsNoiseWord("The"))
+        Search.AddNoiseWord("Dusk")
+        Assert.True(Search.IsNoiseWord("DUSK"))
         Assert.False(Search.IsNoiseWord("rain"))
-        Assert.True(Search.RemoveNoiseWord("tHe"))
-        Assert.False(Search.IsNoiseWord("the"))
-        Assert.False(Search.RemoveNoiseWord("the"))
+        Assert.True(Search.RemoveNoiseWord("dUsk"))
+        Assert.False(Search.IsNoiseWord("dusk"))
+        Assert.False(Search.RemoveNoiseWord("dusk"))
         Search.RemoveAllNoiseWords()
-        Assert.False(Search.IsNoiseWord("of"))
+        Assert.False(Search.IsNoiseWord("the"))
     End Sub
 
     ' Outside a web request the check meets a local address of Nothing and throws.

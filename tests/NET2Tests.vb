@@ -46,6 +46,9 @@ Public Class NET2SearchTests
     <InlineData("-rain(dust)", "( lyrics NOT LIKE '%rain%' AND ( lyrics LIKE '%dust%' ) )")>
     <InlineData("NOT rain", "( lyrics NOT LIKE '%rain%' )")>
     <InlineData("a\+b\-c rain", "( lyrics LIKE '%a+b-c%' AND lyrics LIKE '%rain%' )")>
+    <InlineData("a\:b rain", "( lyrics LIKE '%a:b%' AND lyrics LIKE '%rain%' )")>
+    <InlineData("(the) rain ()", "( lyrics LIKE '%rain%' )")>
+    <InlineData("rain (dust", "( lyrics LIKE '%rain%' AND ( lyrics LIKE '%dust%' ) )")>
     Public Sub ExpressionOperatorsBracketsPhrasesAndEscapes(ByVal Expression As String, ByVal Expected As String)
         Dim Search As WebSearchControl = NewSearch("Lyrics")
         Search.TypeOfSearch = W.enuTypeOfSearch.Expression
@@ -107,6 +110,7 @@ Public Class NET2SearchTests
     Public Sub ColumnsFilterAndWhatColumns()
         Dim Search As WebSearchControl = NewSearch("Song_Name, Lyrics")
         Assert.Equal("( lyrics LIKE '%rain%' AND lyrics LIKE '%dust%' )", Clause(Search, "lyrics:rain dust"))
+        Assert.Equal("( song_name LIKE '%a:b%' ) OR ( lyrics LIKE '%a:b%' )", Clause(Search, "a\:b"))
         Search.WhatColumns = W.enuWhatColumns.AllColumns
         Assert.Equal("( song_name LIKE '%rain%' ) AND ( lyrics LIKE '%rain%' )", Clause(Search, "rain"))
         Search.UseColumnsFilter = False
@@ -137,7 +141,7 @@ Public Class NET2SearchTests
         Dim Search As WebSearchControl = NewSearch("Lyrics")
         Search.AddNoiseWord("The")
         Search.MinSearchWordLength = 4
-        Assert.Equal("( lyrics LIKE '%rain%' )", Clause(Search, "the rain dry"))
+        Assert.Equal("( lyrics LIKE '%rain%' )", Clause(Search, "the rain after dry"))
         Assert.Equal(New String() {"rain"}, Search.getSearchTerms())
         Search.MaxSearchWordsNumber = 0
         Assert.Equal(" 2 = 1 ", Search.getWhereClause("rain"))
@@ -179,10 +183,10 @@ Public Class NET2SearchTests
         Assert.True(Search.RemoveSearchColumn(0))
         Assert.False(Search.RemoveSearchColumn(-1))
         Assert.Equal("( lyrics LIKE '%rain%' )", Clause(Search, "rain"))
-        Search.AddNoiseWord("The")
-        Assert.True(Search.IsNoiseWord("tHE"))
-        Assert.True(Search.RemoveNoiseWord("THE"))
-        Assert.False(Search.IsNoiseWord("the"))
+        Search.AddNoiseWord("Dusk")
+        Assert.True(Search.IsNoiseWord("dUSK"))
+        Assert.True(Search.RemoveNoiseWord("DUSK"))
+        Assert.False(Search.IsNoiseWord("dusk"))
         Search.AddNoiseWord("rain")
         Search.RemoveAllNoiseWords()
         Assert.False(Search.IsNoiseWord("rain"))

@@ -174,6 +174,7 @@ Public Class WebSearchControl
         MyBase.New()
 
         LicenseManager.Validate(GetType(WebSearchControl))
+        colNoiseWords.AddRange(strStopWords)
     End Sub
 #End Region
 
@@ -471,6 +472,7 @@ Public ReadOnly Property LastMessage() As String
     Public Function RemoveSearchColumn(ByVal Index As Integer) As Boolean
         If Index < arrSearchColumns.Count Then
             arrSearchColumns.RemoveAt(Index)
+            arrSearchColumnsExact.RemoveAt(Index)
             Return True
         Else
             Return False
@@ -1976,8 +1978,9 @@ Public ReadOnly Property LastMessage() As String
                                     strSearchTermsQueries(k) = strSearchTermsQueries(k) & " )"
                                 End If
                                 blnIsNOTCondition = False
-                                blnSearchTermsQueriesOperators(k) = False
-                                enuSearchTermsQueriesOperators(k) = enuDefaultOperatorVariable
+                                'Where a group was taken back at the start of the query or of its own group, no term has come yet
+                                blnSearchTermsQueriesOperators(k) = strSearchTermsQueries(k) = "" OrElse strSearchTermsQueries(k).EndsWith("(")
+                                If blnSearchTermsQueriesOperators(k) Then enuSearchTermsQueriesOperators(k) = enuCurrentOperator.Disabled Else enuSearchTermsQueriesOperators(k) = enuDefaultOperatorVariable
                             End If
                         Next
 
@@ -1985,6 +1988,7 @@ Public ReadOnly Property LastMessage() As String
                 ElseIf CStr(chars(j)) = ":" Then
                     strLongTerm = strLongTerm & chars(j)
                     If blnEscpeChar Then
+                        strLongTerm = strLongTerm.Insert(strLongTerm.Length - 1, "\")
                         blnEscpeChar = False
                     End If
                 ElseIf j = chars.Length - 1 Then
@@ -2051,6 +2055,11 @@ Public ReadOnly Property LastMessage() As String
 
             'Getting all search terms query parts together!
             For k = 0 To arrSearchColumns.Count - 1
+                'Close the brackets left open
+                While intBracketsStack(k) > 0
+                    strTempQuery(k) = strTempQuery(k) & " )"
+                    intBracketsStack(k) = intBracketsStack(k) - 1
+                End While
                 If Not strTempQuery(k) = "" Then
                     If blnColumnsUsed Then
                         If enuWhatColumnsVariable = enuWhatColumns.AnyColumn Then

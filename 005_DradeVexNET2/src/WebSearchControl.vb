@@ -547,6 +547,7 @@ Public Class WebSearchControl
     Public Function RemoveSearchColumn(ByVal Index As Integer) As Boolean
         If Index >= 0 And Index < _SearchColumnsNameArray.Count Then
             _SearchColumnsNameArray.RemoveAt(Index)
+            _SearchColumnsArray.RemoveAt(Index)
             Return True
         Else
             Return False
@@ -1258,7 +1259,7 @@ Public Class WebSearchControl
             ' Take column name if specified.
             If SearchExpression.IndexOf(":") > 0 Then
                 ColumnSeparatorIndex = SearchExpression.IndexOf(":")
-                If SearchExpression.Substring(ColumnSeparatorIndex - 1) <> "\" Then
+                If SearchExpression.Substring(ColumnSeparatorIndex - 1, 1) <> "\" Then
                     ColumnName = SearchExpression.Substring(0, ColumnSeparatorIndex)
                     SearchExpression = SearchExpression.Substring(ColumnSeparatorIndex + 1, SearchExpression.Length - ColumnSeparatorIndex - 1)
                     ColumnName = ColumnName.Trim
@@ -1390,7 +1391,7 @@ Public Class WebSearchControl
                         If _UseColumnsFilter Then
                             If SearchExpressionStringArray(k).IndexOf(":") > 0 Then
                                 ColumnSeparatorIndex = SearchExpressionStringArray(k).IndexOf(":")
-                                If SearchExpressionStringArray(k).Substring(ColumnSeparatorIndex - 1) <> "\" Then
+                                If SearchExpressionStringArray(k).Substring(ColumnSeparatorIndex - 1, 1) <> "\" Then
                                     ColumnName = SearchExpressionStringArray(k).Substring(0, ColumnSeparatorIndex)
                                     SearchExpressionStringArray(k) = SearchExpressionStringArray(k).Substring(ColumnSeparatorIndex + 1, SearchExpressionStringArray(k).Length - ColumnSeparatorIndex - 1)
                                     ColumnName = ColumnName.Trim
@@ -1450,7 +1451,7 @@ Public Class WebSearchControl
                                 If _UseColumnsFilter Then
                                     If SearchExpressionStringArray(k).IndexOf(":") > 0 Then
                                         ColumnSeparatorIndex = SearchExpressionStringArray(k).IndexOf(":")
-                                        If SearchExpressionStringArray(k).Substring(ColumnSeparatorIndex - 1) <> "\" Then
+                                        If SearchExpressionStringArray(k).Substring(ColumnSeparatorIndex - 1, 1) <> "\" Then
                                             ColumnName = SearchExpressionStringArray(k).Substring(0, ColumnSeparatorIndex)
                                             SearchExpressionStringArray(k) = SearchExpressionStringArray(k).Substring(ColumnSeparatorIndex + 1, SearchExpressionStringArray(k).Length - ColumnSeparatorIndex - 1)
                                             ColumnName = ColumnName.Trim
@@ -1810,22 +1811,25 @@ Public Class WebSearchControl
                                 ElseIf BracketsArray(k) > 0 Then
                                     BracketsArray(k) = BracketsArray(k) - 1
                                     If StringBuilder2ArrayStart(k) Then
-                                        StringBuilder2Array(k).TrimEnd()
-                                        StringBuilder2Array(k).TrimEnd("(")
+                                        ' The open bracket is already in SearchArray: take it back from there
+                                        StringBuilder2Array(k) = SearchArray(k).TrimEnd()
+                                        SearchArray(k) = ""
+                                        StringBuilder2Array(k) = StringBuilder2Array(k).TrimEnd("(").TrimEnd()
                                         If StringBuilder2Array(k).EndsWith(" NOT") Then
-                                            StringBuilder2Array(k) = StringBuilder2Array(k).Substring(0, StringBuilder2Array(k).Length - 5)
+                                            StringBuilder2Array(k) = StringBuilder2Array(k).Substring(0, StringBuilder2Array(k).Length - 4)
                                         End If
                                         If StringBuilder2Array(k).EndsWith(" AND") Then
-                                            StringBuilder2Array(k) = StringBuilder2Array(k).Substring(0, StringBuilder2Array(k).Length - 5)
-                                        ElseIf StringBuilder2Array(k).EndsWith(" OR") Then
                                             StringBuilder2Array(k) = StringBuilder2Array(k).Substring(0, StringBuilder2Array(k).Length - 4)
+                                        ElseIf StringBuilder2Array(k).EndsWith(" OR") Then
+                                            StringBuilder2Array(k) = StringBuilder2Array(k).Substring(0, StringBuilder2Array(k).Length - 3)
                                         End If
                                     Else
                                         StringBuilder2Array(k) = StringBuilder2Array(k) & " )"
                                     End If
                                     NotOperatorExists = False
-                                    StringBuilder2ArrayStart(k) = False
-                                    CurrentOperatorArray(k) = _DefaultOperator
+                                    ' Where a group was taken back at the start of the clause or of its own group, no term has come yet
+                                    StringBuilder2ArrayStart(k) = StringBuilder2Array(k) = "" OrElse StringBuilder2Array(k).EndsWith("(")
+                                    If StringBuilder2ArrayStart(k) Then CurrentOperatorArray(k) = enuCurrentOperator.Disabled Else CurrentOperatorArray(k) = _DefaultOperator
                                 End If
                             Next
                             NotOperatorExists = False
@@ -1836,6 +1840,7 @@ Public Class WebSearchControl
                     ElseIf SearchExpressionCharArray(j) = ":" Then
                         StringBuilder2 &= SearchExpressionCharArray(j)
                         If DoubleBackslash Then
+                            StringBuilder2 = StringBuilder2.Insert(StringBuilder2.Length - 1, "\")
                             DoubleBackslash = False
                         End If
                     ElseIf j = SearchExpressionCharArray.Length - 1 Then
@@ -1888,6 +1893,11 @@ Public Class WebSearchControl
                     Next
                 Next
                 For k = 0 To _SearchColumnsNameArray.Count - 1
+                    ' Close the brackets left open
+                    While BracketsArray(k) > 0
+                        SearchArray(k) = SearchArray(k) & " )"
+                        BracketsArray(k) = BracketsArray(k) - 1
+                    End While
                     If SearchArray(k) <> "" Then
                         If WhereClauseStart Then
                             If WhatColumns = enuWhatColumns.AnyColumn Then
@@ -1924,6 +1934,7 @@ Public Class WebSearchControl
     Public Sub New()
         ' Add validation key to assembly for licensing.
         LicenseManager.Validate(GetType(WebSearchControl))
+        _NoiseWordsCollection.AddRange(_NoiseWords_)
     End Sub
 
 #Region "Properties"

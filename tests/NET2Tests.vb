@@ -215,7 +215,7 @@ Public Class NET2HighlighterTests
         Word.Word = "sky"
         Marker.AddHighlightWord(Word)
         Marker.ASPAddHighlightWord("road", "False", "False", "True", "", "", "", "")
-        Assert.Equal("<SPAN style=""BACKGROUND-COLOR: yellow;font-color:red;font-name:Arial;font-size:12px;""><u><i><b>rain</b></i></u></span>, <span class='hl'>dust</span>, <SPAN style=""""><i><b>sky</b></i></span>, <SPAN style=""""><u>road</u></span>", Marker.ASPGetMarkedText("rain, dust, sky, road"))
+        Assert.Equal("<SPAN style=""BACKGROUND-COLOR: yellow;color:red;font-family:Arial;font-size:12px;""><u><i><b>rain</b></i></u></span>, <span class='hl'>dust</span>, <SPAN style=""""><i><b>sky</b></i></span>, <SPAN style=""""><u>road</u></span>", Marker.ASPGetMarkedText("rain, dust, sky, road"))
     End Sub
 
     <Fact>

@@ -370,6 +370,8 @@ End Class
 
         Dim NewWords() As HighlightWord
 
+        If hwWords Is Nothing Then Return True
+
         For iNum = 0 To hwWords.Length - 1
             If Not hwWords(iNum).Word = Word Then
                 If NewWords Is Nothing Then
@@ -521,7 +523,7 @@ End Class
 
                     If HighLightWords(iNum2).Word.Length > 0 Then
 
-                        'this is needed to not interfere with html code
+                        'the word in HTML; the text is searched for the word as it is given, and encoded as it is written out
                         If bTranslateToHTML Then
                             Try
                                 sEncodedWord = HttpContext.Current.Server.HtmlEncode(HighLightWords(iNum2).Word)
@@ -532,7 +534,7 @@ End Class
                             sEncodedWord = HighLightWords(iNum2).Word
                         End If
 
-                        intCurrentMatchIndex = sWord.ToUpper().IndexOf(sEncodedWord.ToUpper())
+                        intCurrentMatchIndex = sWord.ToUpper().IndexOf(HighLightWords(iNum2).Word.ToUpper())
 
                         If (intCurrentMatchIndex > -1) Then
 
@@ -552,7 +554,7 @@ End Class
 
                             End If
 
-                            sLetter = sWord.Substring(intCurrentMatchIndex, sEncodedWord.Length)
+                            sLetter = sWord.Substring(intCurrentMatchIndex, HighLightWords(iNum2).Word.Length)
 
                             Try
                                 sLetter = HttpContext.Current.Server.HtmlEncode(sLetter)
@@ -575,10 +577,10 @@ End Class
                                     sMarkedText.Append("BACKGROUND-COLOR: " + HighLightWords(iNum2).BackgroundColor + ";")
                                 End If
                                 If Not HighLightWords(iNum2).FontColor = "" Then
-                                    sMarkedText.Append("font-color:" + HighLightWords(iNum2).FontColor + ";")
+                                    sMarkedText.Append("color:" + HighLightWords(iNum2).FontColor + ";")
                                 End If
                                 If Not HighLightWords(iNum2).FontName = "" Then
-                                    sMarkedText.Append("font-name:" + HighLightWords(iNum2).FontName + ";")
+                                    sMarkedText.Append("font-family:" + HighLightWords(iNum2).FontName + ";")
                                 End If
                                 If Not HighLightWords(iNum2).FontSize = "" Then
                                     sMarkedText.Append("font-size:" + HighLightWords(iNum2).FontSize + ";")
@@ -650,6 +652,8 @@ End Class
 
         Dim MatchIndex As Integer = -1
         Dim sWord As String = ""
+
+        If HighlightWords Is Nothing Then Return iPos
 
         For iNum = 0 To HighlightWords.Length - 1
 

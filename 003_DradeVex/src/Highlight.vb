@@ -130,7 +130,7 @@ Public Class HighlightWord
     End Property
 End Class
 
-<System.Web.UI.ToolboxData("<{0}:Highlighter runat=server></{0}:WebCustomControl1>")> _
+<System.Web.UI.ToolboxData("<{0}:Highlighter runat=server></{0}:Highlighter>")> _
 <ComClass("96880899-F25D-4d2e-8CBA-C81B3F64677E", "D2736F37-5BF1-4f74-B893-C58FE2447B0A", "799AC1E5-6082-4e46-877C-F6DE9834FFD1")> _
 Public Class Highlighter
     Inherits System.ComponentModel.Component
@@ -281,6 +281,7 @@ Public Property TranslateToHTML() As Boolean
     Public Function RemoveHighlightWord(ByVal Word As String) As Boolean
 
         Dim SelectedList As HighlightWord()
+        If _HighlightWords Is Nothing Then Return True
 
         For x = 0 To _HighlightWords.Length - 1
             If _HighlightWords(x).Word <> Word Then
@@ -384,6 +385,7 @@ Public Property TranslateToHTML() As Boolean
                 CurrWord &= TextChars(x)
                 For y = 0 To HighLightWords.Length - 1
                     If HighLightWords(y).Word.Length > 0 Then
+                        'The word in HTML; the text is searched for the word as it is given, and encoded as it is written out
                         If _TranslateToHTML Then
                             Try
                                 KeywordEncoded = System.Web.HttpContext.Current.Server.HtmlEncode(HighLightWords(y).Word)
@@ -394,7 +396,7 @@ Public Property TranslateToHTML() As Boolean
                             KeywordEncoded = HighLightWords(y).Word
                         End If
 
-                        CrtPos = CurrWord.ToUpper.IndexOf(KeywordEncoded.ToUpper)
+                        CrtPos = CurrWord.ToUpper.IndexOf(HighLightWords(y).Word.ToUpper)
                         If CrtPos > -1 Then
 
 
@@ -403,7 +405,7 @@ Public Property TranslateToHTML() As Boolean
                                 ReturnHTMl.Append(tmpEncodedout)
                                 tmpEncodedout = ""
                             End If
-                            tmpEncodedout = CurrWord.Substring(CrtPos, KeywordEncoded.Length)
+                            tmpEncodedout = HttpUtility.HtmlEncode(CurrWord.Substring(CrtPos, HighLightWords(y).Word.Length))
                             If HighLightWords(y).HighlightMode = enuMode.Advanced Then
                                 ReturnHTMl.Append(HighLightWords(y).HTMLBefore & tmpEncodedout & HighLightWords(y).HTMLAfter)
                             ElseIf HighLightWords(y).HighlightMode = enuMode.CssClass Then
@@ -411,9 +413,9 @@ Public Property TranslateToHTML() As Boolean
                             ElseIf HighLightWords(y).HighlightMode = enuMode.Simple Then
                                 ReturnHTMl.Append("<SPAN style=""")
                                 If HighLightWords(y).BackgroundColor <> "" Then ReturnHTMl.Append("BACKGROUND-COLOR: " & HighLightWords(y).BackgroundColor & ";")
-                                If HighLightWords(y).FontColor <> "" Then ReturnHTMl.Append("font-color:" & HighLightWords(y).FontColor & ";")
-                                If HighLightWords(y).FontName <> "" Then ReturnHTMl.Append("font-name:" & HighLightWords(y).FontName & ";")
-                                If HighLightWords(y).FontSize <> "" Then ReturnHTMl.Append("font-size=""" & HighLightWords(y).FontSize & ";")
+                                If HighLightWords(y).FontColor <> "" Then ReturnHTMl.Append("color:" & HighLightWords(y).FontColor & ";")
+                                If HighLightWords(y).FontName <> "" Then ReturnHTMl.Append("font-family:" & HighLightWords(y).FontName & ";")
+                                If HighLightWords(y).FontSize <> "" Then ReturnHTMl.Append("font-size:" & HighLightWords(y).FontSize & ";")
                                 ReturnHTMl.Append(""">")
                                 If HighLightWords(y).Underline Then ReturnHTMl.Append("<u>")
                                 If HighLightWords(y).Italic Then ReturnHTMl.Append("<i>")
@@ -453,6 +455,8 @@ Public Property TranslateToHTML() As Boolean
         Dim tmpocr As Integer = -1
 
         Dim tmp As String = ""
+
+        If HighlightWords Is Nothing Then Return vFirstWordPosition
 
         For x = 0 To HighlightWords.Length - 1
             tmp = HighlightWords(x).Word.ToUpper

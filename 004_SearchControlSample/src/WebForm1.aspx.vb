@@ -63,63 +63,67 @@ Public Class WebForm1
         dbConn = New OleDbConnection
         dbConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & Server.MapPath(dbPath)
         dbConn.Open()
+        Try
 
-        search.SearchColumns = "Song_Name, Writer, Album_Name, Lyrics"
+            search.SearchColumns = "Song_Name, Writer, Album_Name, Lyrics"
 
-        If cboTypeOfSearch.SelectedItem.Text = "All Words" Then
-            search.TypeOfSearch = DradeVex.WebSearchControl.enuTypeOfSearch.AllWords
-        ElseIf cboTypeOfSearch.SelectedItem.Text = "Any Word" Then
-            search.TypeOfSearch = DradeVex.WebSearchControl.enuTypeOfSearch.AnyWord
-        ElseIf cboTypeOfSearch.SelectedItem.Text = "Exact Phrase" Then
-            search.TypeOfSearch = DradeVex.WebSearchControl.enuTypeOfSearch.ExactPhrase
-        ElseIf cboTypeOfSearch.SelectedItem.Text = "Boolean Expression" Then
-            search.TypeOfSearch = DradeVex.WebSearchControl.enuTypeOfSearch.Expression
-        End If
-
-        WhatAlbums = Convert.ToInt32(cboAlbums.SelectedValue.ToString)
-
-        dgSearchResults.PageSize = Convert.ToInt32(cboPageSize.SelectedValue.ToString)
-
-        WhereClause = search.getWhereClause()
-
-        Dim arrSearchTerms() As String
-
-        arrSearchTerms = search.getSearchTerms()
-
-        For i = 0 To arrSearchTerms.Length - 1
-            Highlighter1.AddHighlightWord(arrSearchTerms(i), True, True, False, "", "", "", "yellow")
-        Next
-
-        '// Only try to set the data if there is a WhereClause, i.e. there are no errors
-        If WhereClause <> "" Then
-            SQLQuery = " SELECT * From SearchResults WHERE "
-
-            If cboAlbums.SelectedValue <> "-1" Then
-                SQLQuery &= " ID_Album = " & WhatAlbums.ToString & " AND ("
+            If cboTypeOfSearch.SelectedItem.Text = "All Words" Then
+                search.TypeOfSearch = DradeVex.WebSearchControl.enuTypeOfSearch.AllWords
+            ElseIf cboTypeOfSearch.SelectedItem.Text = "Any Word" Then
+                search.TypeOfSearch = DradeVex.WebSearchControl.enuTypeOfSearch.AnyWord
+            ElseIf cboTypeOfSearch.SelectedItem.Text = "Exact Phrase" Then
+                search.TypeOfSearch = DradeVex.WebSearchControl.enuTypeOfSearch.ExactPhrase
+            ElseIf cboTypeOfSearch.SelectedItem.Text = "Boolean Expression" Then
+                search.TypeOfSearch = DradeVex.WebSearchControl.enuTypeOfSearch.Expression
             End If
 
-            SQLQuery &= WhereClause
+            WhatAlbums = Convert.ToInt32(cboAlbums.SelectedValue.ToString)
 
-            If cboAlbums.SelectedValue <> "-1" Then
-                SQLQuery &= ")"
+            dgSearchResults.PageSize = Convert.ToInt32(cboPageSize.SelectedValue.ToString)
+
+            WhereClause = search.getWhereClause()
+
+            Dim arrSearchTerms() As String
+
+            arrSearchTerms = search.getSearchTerms()
+
+            For i = 0 To arrSearchTerms.Length - 1
+                Highlighter1.AddHighlightWord(arrSearchTerms(i), True, True, False, "", "", "", "yellow")
+            Next
+
+            '// Only try to set the data if there is a WhereClause, i.e. there are no errors
+            If WhereClause <> "" Then
+                SQLQuery = " SELECT * From SearchResults WHERE "
+
+                If cboAlbums.SelectedValue <> "-1" Then
+                    SQLQuery &= " ID_Album = " & WhatAlbums.ToString & " AND ("
+                End If
+
+                SQLQuery &= WhereClause
+
+                If cboAlbums.SelectedValue <> "-1" Then
+                    SQLQuery &= ")"
+                End If
+
+                dtSearchResults = New DataTable
+                dbDataAdapt = New OleDbDataAdapter
+                dbDataAdapt.SelectCommand = New OleDbCommand(SQLQuery, dbConn)
+                dbDataAdapt.Fill(dtSearchResults)
+                lblResultsNumber.Text = "<span style=""color:red;""><b>" & dtSearchResults.Rows.Count.ToString & "</b></span> records found."
+                dgSearchResults.DataSource = dtSearchResults
+                dgSearchResults.DataBind()
+
+                dbConn.Close()
+                dbConn.Dispose()
+                dbDataAdapt.Dispose()
+                dtSearchResults.Dispose()
+            Else
+                dbConn.Close()
+                dbConn.Dispose()
             End If
-
-            dtSearchResults = New DataTable
-            dbDataAdapt = New OleDbDataAdapter
-            dbDataAdapt.SelectCommand = New OleDbCommand(SQLQuery, dbConn)
-            dbDataAdapt.Fill(dtSearchResults)
-            lblResultsNumber.Text = "<span style=""color:red;""><b>" & dtSearchResults.Rows.Count.ToString & "</b></span> records found."
-            dgSearchResults.DataSource = dtSearchResults
-            dgSearchResults.DataBind()
-
+        Finally
             dbConn.Close()
-            dbConn.Dispose()
-            dbDataAdapt.Dispose()
-            dtSearchResults.Dispose()
-        Else
-            dbConn.Close()
-            dbConn.Dispose()
-        End If
+        End Try
     End Sub
 #End Region
 

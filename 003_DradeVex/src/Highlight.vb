@@ -378,24 +378,12 @@ Public Property TranslateToHTML() As Boolean
             Dim CurrWord As String = ""
             Dim CrtPos As Integer = 0
             Dim ReturnHTMl As New StringBuilder
-            Dim KeywordEncoded As String = ""
             Dim rst As String
             Dim TextChars() As Char = Text.ToCharArray
             For x = 0 To TextChars.Length - 1
                 CurrWord &= TextChars(x)
                 For y = 0 To HighLightWords.Length - 1
                     If HighLightWords(y).Word.Length > 0 Then
-                        'The word in HTML; the text is searched for the word as it is given, and encoded as it is written out
-                        If _TranslateToHTML Then
-                            Try
-                                KeywordEncoded = System.Web.HttpContext.Current.Server.HtmlEncode(HighLightWords(y).Word)
-                            Catch ex As Exception
-                                KeywordEncoded = HighLightWords(y).Word
-                            End Try
-                        Else
-                            KeywordEncoded = HighLightWords(y).Word
-                        End If
-
                         CrtPos = CurrWord.ToUpper.IndexOf(HighLightWords(y).Word.ToUpper)
                         If CrtPos > -1 Then
 

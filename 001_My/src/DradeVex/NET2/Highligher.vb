@@ -506,7 +506,6 @@ End Class
 
             Dim sLetter As String = ""
             Dim sTemp As String = ""
-            Dim sEncodedWord As String = ""
 
             Dim carr As Char() = Text.ToCharArray()
 
@@ -522,17 +521,6 @@ End Class
                 For iNum2 = 0 To HighLightWords.Length - 1
 
                     If HighLightWords(iNum2).Word.Length > 0 Then
-
-                        'the word in HTML; the text is searched for the word as it is given, and encoded as it is written out
-                        If bTranslateToHTML Then
-                            Try
-                                sEncodedWord = HttpContext.Current.Server.HtmlEncode(HighLightWords(iNum2).Word)
-                            Catch ex As Exception
-                                sEncodedWord = HighLightWords(iNum2).Word
-                            End Try
-                        Else
-                            sEncodedWord = HighLightWords(iNum2).Word
-                        End If
 
                         intCurrentMatchIndex = sWord.ToUpper().IndexOf(HighLightWords(iNum2).Word.ToUpper())
 

@@ -320,7 +320,6 @@ Public Property TranslateToHTML() As Boolean
             tmpList(x).HTMLBefore = HTMLBefore
             tmpList(x).HighlightMode = enuMode.Advanced
             tmpList(x).Word = HighLightWords(x)
-            tmpList(x).HighlightMode = enuMode.Advanced
         Next
         Return getMarkedText(Text, tmpList)
     End Function
@@ -372,13 +371,10 @@ Public Property TranslateToHTML() As Boolean
         End If
         If Text.Trim = "" Then Return Text
         If Text.Length > 0 And HighLightWords.Length > 0 Then
-            Dim tmpWord As String = ""
-            Dim tmpOut As String = ""
             Dim tmpEncodedout As String = ""
             Dim CurrWord As String = ""
             Dim CrtPos As Integer = 0
             Dim ReturnHTMl As New StringBuilder
-            Dim rst As String
             Dim TextChars() As Char = Text.ToCharArray
             For x = 0 To TextChars.Length - 1
                 CurrWord &= TextChars(x)
@@ -413,7 +409,6 @@ Public Property TranslateToHTML() As Boolean
                                 If HighLightWords(y).Italic Then ReturnHTMl.Append("</i>")
                                 If HighLightWords(y).Underline Then ReturnHTMl.Append("</u>")
                                 ReturnHTMl.Append("</span>")
-                                rst = ReturnHTMl.ToString
                             End If
                             tmpEncodedout = ""
                             CurrWord = ""

@@ -423,7 +423,6 @@ End Class
             newHLwords(iNum).HTMLBefore = HTMLBefore
             newHLwords(iNum).HighlightMode = enuMode.Advanced
             newHLwords(iNum).Word = HighLightWords(iNum)
-            newHLwords(iNum).HighlightMode = enuMode.Advanced
         Next
 
         Return getMarkedText(Text, newHLwords)
@@ -500,16 +499,12 @@ End Class
 
             Dim intCurrentMatchIndex As Integer
 
-            Dim MarkedText As String = ""
-
             Dim sMarkedText As New StringBuilder()
 
-            Dim sLetter As String = ""
+            Dim sMatch As String = ""
             Dim sTemp As String = ""
 
             Dim carr As Char() = Text.ToCharArray()
-
-            Dim sToPrint As String
 
             Dim sWord As String = ""
 
@@ -542,21 +537,21 @@ End Class
 
                             End If
 
-                            sLetter = sWord.Substring(intCurrentMatchIndex, HighLightWords(iNum2).Word.Length)
+                            sMatch = sWord.Substring(intCurrentMatchIndex, HighLightWords(iNum2).Word.Length)
 
                             Try
-                                sLetter = HttpContext.Current.Server.HtmlEncode(sLetter)
+                                sMatch = HttpContext.Current.Server.HtmlEncode(sMatch)
                             Catch ex As Exception
                                 'Do Nothing
                             End Try
 
                             If HighLightWords(iNum2).HighlightMode = enuMode.Advanced Then
 
-                                sMarkedText.Append(HighLightWords(iNum2).HTMLBefore + sLetter + HighLightWords(iNum2).HTMLAfter)
+                                sMarkedText.Append(HighLightWords(iNum2).HTMLBefore + sMatch + HighLightWords(iNum2).HTMLAfter)
 
                             ElseIf HighLightWords(iNum2).HighlightMode = enuMode.CssClass Then
 
-                                sMarkedText.Append("<span class='" + HighLightWords(iNum2).CssClass + "'>" + sLetter + "</span>")
+                                sMarkedText.Append("<span class='" + HighLightWords(iNum2).CssClass + "'>" + sMatch + "</span>")
 
                             ElseIf HighLightWords(iNum2).HighlightMode = enuMode.Simple Then
 
@@ -587,7 +582,7 @@ End Class
                                     sMarkedText.Append("<b>")
                                 End If
 
-                                sMarkedText.Append(sLetter)
+                                sMarkedText.Append(sMatch)
 
                                 If HighLightWords(iNum2).Bold Then
                                     sMarkedText.Append("</b>")
@@ -602,12 +597,9 @@ End Class
                                 End If
 
                                 sMarkedText.Append("</span>")
-
-                                sToPrint = sMarkedText.ToString
-
                             End If
 
-                            sLetter = ""
+                            sMatch = ""
                             sWord = ""
 
                             Exit For

@@ -140,14 +140,13 @@ Public Class WebSearchControl
     Private blnUseBackslash As Boolean = False 'default = false
     Private enuIfErrorVariable As enuIfError = enuIfError.TwoIsOne
     Private intMaxSearchWordsNumber As Integer = 10
-    Private blnSearchHasElements As Boolean = True
     Private alSearchTermsArray As ArrayList = New ArrayList()
 
 
     'Search Internal 
     Private i As Integer = 0
     Private j As Integer = 0
-    Private intCountNEXAR As Integer = 0
+    Private intNextTermIndex As Integer = 0
 
     Private strHttpHost As String
     Private strServerAdrress As String
@@ -1182,7 +1181,7 @@ Public ReadOnly Property LastMessage() As String
 
     Private Function createQueryFromTerms(ByVal Term As String, ByVal Column As String, ByVal MultipleKey As Boolean, ByVal [Operator] As enuCurrentOperator, ByVal blnIsNOTCondition As Boolean, Optional ByVal TermNumber As Integer = 0) As String
 
-        Dim strColumnNameInQuery As String = ConvertedColumName(Column)
+        Dim strColumnNameInQuery As String = ConvertedColumnName(Column)
         Dim strQuery As String
         If [Operator] = enuCurrentOperator.AND Then
             strQuery = strQuery & " AND"
@@ -1294,7 +1293,7 @@ Public ReadOnly Property LastMessage() As String
     End Function
 
 
-    Private Function ConvertedColumName(ByVal ColumnName As String) As String
+    Private Function ConvertedColumnName(ByVal ColumnName As String) As String
         Return ColumnName
     End Function
 
@@ -1405,8 +1404,7 @@ Public ReadOnly Property LastMessage() As String
         Dim strTemp As String = ""
         Dim strColumn As String = "*"
         Dim strWholeQuery As String = ""
-        Dim intCoutnCaseNumber As Integer = 0
-        Dim blnColumnChanged As Boolean = False
+        Dim intColumnSeparatorIndex As Integer = 0
         Dim strTemp2 As String = ""
         Dim strTerm As String = ""
         Dim blnHasElements As Boolean = False
@@ -1414,12 +1412,10 @@ Public ReadOnly Property LastMessage() As String
         Dim strLongTerm As String = ""
         Dim enuCurrentOperatorVariable As enuCurrentOperator = enuCurrentOperator.Disabled
         Dim blnIsNOTCondition As Boolean = False
-        Dim blnIsBreakIN As Boolean = False
-        Dim blnEscpeChar As Boolean = False
+        Dim blnInQuotes As Boolean = False
+        Dim blnEscapeChar As Boolean = False
         Dim intSearchWordsCount As Integer = 0
-        Dim intNestedNum As Integer = 0
-        Dim strTempString As String = ""
-        Dim strPhraseQuery As String = ""
+        Dim intTermNumber As Integer = 0
         Dim j As Integer = 0
         Dim k As Integer = 0
 
@@ -1445,17 +1441,17 @@ Public ReadOnly Property LastMessage() As String
                         If j <> 0 Then
                             strWholeQuery = strWholeQuery & ", "
                         End If
-                        strWholeQuery = strWholeQuery & ConvertedColumName(CStr(arrSearchColumns(j)))
+                        strWholeQuery = strWholeQuery & ConvertedColumnName(CStr(arrSearchColumns(j)))
                     Next
                     strWholeQuery = strWholeQuery & ") AGAINST ('"
                     strTemp2 = ""
                     For j = 0 To arrSearchTerms.Length - 1
                         If blnUseColumnsFilter Then
                             If arrSearchTerms(k).IndexOf(":") > 0 Then
-                                intCoutnCaseNumber = arrSearchTerms(k).IndexOf(":")
-                                If (arrSearchTerms(k).Substring(intCoutnCaseNumber - 1, 1) <> "\") Then
-                                    strColumn = arrSearchTerms(k).Substring(0, intCoutnCaseNumber)
-                                    arrSearchTerms(k) = arrSearchTerms(k).Substring(intCoutnCaseNumber + 1, arrSearchTerms(k).Length - intCoutnCaseNumber - 1)
+                                intColumnSeparatorIndex = arrSearchTerms(k).IndexOf(":")
+                                If (arrSearchTerms(k).Substring(intColumnSeparatorIndex - 1, 1) <> "\") Then
+                                    strColumn = arrSearchTerms(k).Substring(0, intColumnSeparatorIndex)
+                                    arrSearchTerms(k) = arrSearchTerms(k).Substring(intColumnSeparatorIndex + 1, arrSearchTerms(k).Length - intColumnSeparatorIndex - 1)
                                     strColumn = strColumn.Trim()
                                     arrSearchTerms(k) = arrSearchTerms(k).Trim()
                                 End If
@@ -1463,11 +1459,11 @@ Public ReadOnly Property LastMessage() As String
                                 ' Trim leading :
                                 arrSearchTerms(k) = arrSearchTerms(k).TrimStart(":"c)
                             Else
-                                intCountNEXAR = k
-                                Do While intCountNEXAR < arrSearchTerms.Length - 1
-                                    intCountNEXAR = intCountNEXAR + 1
-                                    If arrSearchTerms(intCountNEXAR) <> "" Then
-                                        If arrSearchTerms(intCountNEXAR).Substring(0, 1) = ":" Then
+                                intNextTermIndex = k
+                                Do While intNextTermIndex < arrSearchTerms.Length - 1
+                                    intNextTermIndex = intNextTermIndex + 1
+                                    If arrSearchTerms(intNextTermIndex) <> "" Then
+                                        If arrSearchTerms(intNextTermIndex).Substring(0, 1) = ":" Then
                                             strColumn = CStr(arrSearchTerms(k)).ToString()
                                             arrSearchTerms(k) = ""
                                             Exit Do
@@ -1494,7 +1490,7 @@ Public ReadOnly Property LastMessage() As String
                                 intSearchWordsCount = intSearchWordsCount + 1
                                 'Adds term
                                 strTemp2 = strTemp2 & strTerm
-                                intNestedNum = intNestedNum + 1
+                                intTermNumber = intTermNumber + 1
                             End If
                         End If
                     Next ' Adds terms to query
@@ -1519,10 +1515,10 @@ Public ReadOnly Property LastMessage() As String
                         If arrSearchTerms(k) <> "" Then
                             If blnUseColumnsFilter Then
                                 If arrSearchTerms(k).IndexOf(":") > 0 Then
-                                    intCoutnCaseNumber = arrSearchTerms(k).IndexOf(":")
-                                    If (arrSearchTerms(k).Substring(intCoutnCaseNumber - 1, 1) <> "\") Then
-                                        strColumn = arrSearchTerms(k).Substring(0, intCoutnCaseNumber)
-                                        arrSearchTerms(k) = arrSearchTerms(k).Substring(intCoutnCaseNumber + 1, arrSearchTerms(k).Length - intCoutnCaseNumber - 1)
+                                    intColumnSeparatorIndex = arrSearchTerms(k).IndexOf(":")
+                                    If (arrSearchTerms(k).Substring(intColumnSeparatorIndex - 1, 1) <> "\") Then
+                                        strColumn = arrSearchTerms(k).Substring(0, intColumnSeparatorIndex)
+                                        arrSearchTerms(k) = arrSearchTerms(k).Substring(intColumnSeparatorIndex + 1, arrSearchTerms(k).Length - intColumnSeparatorIndex - 1)
                                         strColumn = strColumn.Trim()
                                         arrSearchTerms(k) = arrSearchTerms(k).Trim()
                                     End If
@@ -1530,11 +1526,11 @@ Public ReadOnly Property LastMessage() As String
                                     ' Trim leading :
                                     arrSearchTerms(k) = arrSearchTerms(k).TrimStart(":"c)
                                 Else
-                                    intCountNEXAR = k
-                                    Do While intCountNEXAR < arrSearchTerms.Length - 1
-                                        intCountNEXAR = intCountNEXAR + 1
-                                        If arrSearchTerms(intCountNEXAR) <> "" Then
-                                            If arrSearchTerms(intCountNEXAR).Substring(0, 1) = ":" Then
+                                    intNextTermIndex = k
+                                    Do While intNextTermIndex < arrSearchTerms.Length - 1
+                                        intNextTermIndex = intNextTermIndex + 1
+                                        If arrSearchTerms(intNextTermIndex) <> "" Then
+                                            If arrSearchTerms(intNextTermIndex).Substring(0, 1) = ":" Then
                                                 strColumn = CStr(arrSearchTerms(k)).ToString()
                                                 arrSearchTerms(k) = ""
                                                 Exit Do
@@ -1547,7 +1543,7 @@ Public ReadOnly Property LastMessage() As String
                                 End If
                             End If
 
-                            strTerm = EscapeString(arrSearchTerms(k), blnIsBreakIN)
+                            strTerm = EscapeString(arrSearchTerms(k), blnInQuotes)
 
                             'Adds terms:
                             '1. Is not empty query part 
@@ -1572,8 +1568,8 @@ Public ReadOnly Property LastMessage() As String
                                 If enuTypeOfSearchVariable = enuTypeOfSearch.NotContainAllWords Or TypeOfSearch = enuTypeOfSearch.NotContainAnyWord Then
                                     blnIsNOTCondition = True
                                 End If
-                                intNestedNum = intNestedNum + 1
-                                strTemp2 = strTemp2 & createQueryFromTerms(strTerm, CStr(arrSearchColumns(j)), False, enuCurrentOperatorVariable, blnIsNOTCondition, intNestedNum)
+                                intTermNumber = intTermNumber + 1
+                                strTemp2 = strTemp2 & createQueryFromTerms(strTerm, CStr(arrSearchColumns(j)), False, enuCurrentOperatorVariable, blnIsNOTCondition, intTermNumber)
                                 AddSearchTerm(arrSearchTerms(k))
                                 intSearchWordsCount = intSearchWordsCount + 1
                                 blnHasElements = True
@@ -1605,7 +1601,7 @@ Public ReadOnly Property LastMessage() As String
             For j = 0 To arrSearchColumns.Count - 1
                 strTemp2 = ""
                 blnHasElements = False
-                strTerm = EscapeString(strWhere, blnIsBreakIN)
+                strTerm = EscapeString(strWhere, blnInQuotes)
                 'Adds terms:
                 '1. Is not empty query part
                 '2. Is not noise word
@@ -1635,7 +1631,7 @@ Public ReadOnly Property LastMessage() As String
                     blnColumnsUsed = True
                 End If
             Next
-            intNestedNum = 1
+            intTermNumber = 1
 
             '######## Expression ######
         ElseIf enuTypeOfSearchVariable = enuTypeOfSearch.Expression Then
@@ -1646,28 +1642,28 @@ Public ReadOnly Property LastMessage() As String
 
 
             Dim chars() As Char = strWhere.ToCharArray()
-            Dim intTermLen As Integer = arrSearchColumns.Count
-            Dim strTempQuery(intTermLen), strSearchTermsQueries(intTermLen) As String
+            Dim intColumnsCount As Integer = arrSearchColumns.Count
+            Dim strTempQuery(intColumnsCount), strSearchTermsQueries(intColumnsCount) As String
 
             'For brackets parsing
-            Dim intBracketsStack(intTermLen) As Integer
+            Dim intBracketsStack(intColumnsCount) As Integer
 
-            Dim enuSearchTermsQueriesOperators(intTermLen) As enuCurrentOperator
+            Dim enuSearchTermsQueriesOperators(intColumnsCount) As enuCurrentOperator
 
-            ' blnSearchTermsQueriesOperators is True only for the first term after an open bracket
-            Dim blnSearchTermsQueriesOperators(intTermLen) As Boolean
+            ' blnSearchTermsQueriesStart is True only for the first term after an open bracket
+            Dim blnSearchTermsQueriesStart(intColumnsCount) As Boolean
 
 
             For j = 0 To arrSearchColumns.Count - 1
                 enuSearchTermsQueriesOperators(j) = enuCurrentOperator.Disabled
-                blnSearchTermsQueriesOperators(j) = True
+                blnSearchTermsQueriesStart(j) = True
             Next
 
             For j = 0 To chars.Length - 1
                 'Check quote
                 If CStr(chars(j)) = """" And enuSearchingLogicVariable = enuSearchingLogic.Boolean Then
-                    If Not blnEscpeChar Then
-                        If blnIsBreakIN Then
+                    If Not blnEscapeChar Then
+                        If blnInQuotes Then
                             'Closing quote: add the whole quoted phrase as one term
                             If Not strLongTerm = "" Then
                                 'Get Column name
@@ -1676,16 +1672,16 @@ Public ReadOnly Property LastMessage() As String
                                 Else
                                     strColumn = "*"
                                 End If
-                                strTerm = EscapeString(strLongTerm, blnIsBreakIN)
+                                strTerm = EscapeString(strLongTerm, blnInQuotes)
                                 If Not strTerm = "" And strLongTerm.Length >= intMinSearchWordLength And intSearchWordsCount < intMaxSearchWordsNumber And Not (IsNoiseWord(strLongTerm)) Then
                                     For k = 0 To arrSearchColumns.Count - 1
                                         If CStr(arrSearchColumns(k)).ToUpper() = strColumn.ToUpper() Or strColumn = "*" Then
-                                            intNestedNum = intNestedNum + 1
+                                            intTermNumber = intTermNumber + 1
                                             strSearchTermsQueries(k) = createQueryFromTerms(strTerm, CStr(arrSearchColumns(k)), True, enuSearchTermsQueriesOperators(k), _
-                                                     blnIsNOTCondition, intNestedNum)
+                                                     blnIsNOTCondition, intTermNumber)
                                             'only first term of "Term_I AND Term_2" could have operator
                                             enuSearchTermsQueriesOperators(k) = enuDefaultOperatorVariable
-                                            blnSearchTermsQueriesOperators(k) = False
+                                            blnSearchTermsQueriesStart(k) = False
                                         End If
                                     Next 'k
                                     AddSearchTerm(strLongTerm)
@@ -1694,17 +1690,17 @@ Public ReadOnly Property LastMessage() As String
                                 End If
                             End If
                             'Getting prepared for next quote
-                            blnIsBreakIN = False
+                            blnInQuotes = False
                             strLongTerm = ""
                         Else
-                            blnIsBreakIN = True
+                            blnInQuotes = True
                         End If
                     Else
                         'Escaped quote character
                         strLongTerm = strLongTerm & chars(j)
-                        blnEscpeChar = False
+                        blnEscapeChar = False
                     End If
-                ElseIf blnIsBreakIN Then
+                ElseIf blnInQuotes Then
                     strLongTerm = strLongTerm & chars(j)
                 ElseIf CStr(chars(j)) = " " Then
                     strLongTerm = strLongTerm.Trim()
@@ -1731,7 +1727,7 @@ Public ReadOnly Property LastMessage() As String
                         Else
                             strColumn = "*"
                         End If
-                        strTerm = EscapeString(strLongTerm, blnIsBreakIN)
+                        strTerm = EscapeString(strLongTerm, blnInQuotes)
                         'Adds terms:
                         '1. Is not empty query part 
                         '2. Is not noise word()
@@ -1740,15 +1736,15 @@ Public ReadOnly Property LastMessage() As String
                         If Not strTerm = "" And strLongTerm.Length >= intMinSearchWordLength And intSearchWordsCount < intMaxSearchWordsNumber And Not (IsNoiseWord(strLongTerm)) Then
                             For k = 0 To arrSearchColumns.Count - 1
                                 If CStr(arrSearchColumns(k)).ToUpper() = strColumn.ToUpper() Or strColumn = "*" Then
-                                    intNestedNum = intNestedNum + 1
+                                    intTermNumber = intTermNumber + 1
                                     strSearchTermsQueries(k) = createQueryFromTerms(strTerm, CStr(arrSearchColumns(k)), _
                                                             False, _
                                                             enuSearchTermsQueriesOperators(k), _
                                                             blnIsNOTCondition, _
-                                                             intNestedNum)
+                                                             intTermNumber)
                                     'only first term of "Term_I AND Term_2" could have operator
                                     enuSearchTermsQueriesOperators(k) = enuDefaultOperatorVariable
-                                    blnSearchTermsQueriesOperators(k) = False
+                                    blnSearchTermsQueriesStart(k) = False
                                 End If
                             Next 'k
                             AddSearchTerm(strLongTerm)
@@ -1759,12 +1755,12 @@ Public ReadOnly Property LastMessage() As String
                     Else
                         strLongTerm = ""
                     End If
-                    blnEscpeChar = False
+                    blnEscapeChar = False
                 ElseIf CStr(chars(j)) = "+" Then
-                    If blnEscpeChar Then
+                    If blnEscapeChar Then
                         strLongTerm = strLongTerm & chars(j)
-                        blnEscpeChar = False
-                    ElseIf blnIsBreakIN Then
+                        blnEscapeChar = False
+                    ElseIf blnInQuotes Then
                         strLongTerm = strLongTerm & chars(j)
                     ElseIf blnUseSpecialCharacters Then
                         'Symbol for AND in MS SQL, MySQL
@@ -1788,7 +1784,7 @@ Public ReadOnly Property LastMessage() As String
                             Else
                                 strColumn = "*"
                             End If
-                            strTerm = EscapeString(strLongTerm, blnIsBreakIN)
+                            strTerm = EscapeString(strLongTerm, blnInQuotes)
                             'Adds terms:
                             '1. Is not empty query part 
                             '2. Is not noise word
@@ -1797,9 +1793,9 @@ Public ReadOnly Property LastMessage() As String
                             If Not strTerm = "" And strLongTerm.Length >= intMinSearchWordLength And intSearchWordsCount < intMaxSearchWordsNumber And Not (IsNoiseWord(strLongTerm)) Then
                                 For k = 0 To arrSearchColumns.Count - 1
                                     If CStr(arrSearchColumns(k)).ToUpper() = strColumn.ToUpper Or strColumn = "*" Then
-                                        intNestedNum = intNestedNum + 1
-                                        strSearchTermsQueries(k) = createQueryFromTerms(strTerm, CStr(arrSearchColumns(k)), False, enuSearchTermsQueriesOperators(k), blnIsNOTCondition, intNestedNum)
-                                        blnSearchTermsQueriesOperators(k) = False
+                                        intTermNumber = intTermNumber + 1
+                                        strSearchTermsQueries(k) = createQueryFromTerms(strTerm, CStr(arrSearchColumns(k)), False, enuSearchTermsQueriesOperators(k), blnIsNOTCondition, intTermNumber)
+                                        blnSearchTermsQueriesStart(k) = False
                                         enuSearchTermsQueriesOperators(k) = enuDefaultOperatorVariable
                                     End If
                                 Next
@@ -1812,10 +1808,10 @@ Public ReadOnly Property LastMessage() As String
                         strLongTerm = strLongTerm & chars(j)
                     End If
                 ElseIf CStr(chars(j)) = "-" Then
-                    If blnEscpeChar Then
+                    If blnEscapeChar Then
                         strLongTerm = strLongTerm & chars(j)
-                        blnEscpeChar = False
-                    ElseIf blnIsBreakIN Then
+                        blnEscapeChar = False
+                    ElseIf blnInQuotes Then
                         strLongTerm = strLongTerm & chars(j)
                     ElseIf Not blnUseSpecialCharacters Then
                         strLongTerm = strLongTerm & chars(j)
@@ -1843,7 +1839,7 @@ Public ReadOnly Property LastMessage() As String
                             Else
                                 strColumn = "*"
                             End If
-                            strTerm = EscapeString(strLongTerm, blnIsBreakIN)
+                            strTerm = EscapeString(strLongTerm, blnInQuotes)
                             'Adds terms:
                             '1. Is not empty query part 
                             '2. Is not noise word
@@ -1853,14 +1849,14 @@ Public ReadOnly Property LastMessage() As String
                                 For k = 0 To arrSearchColumns.Count - 1
                                     'Checking for column name
                                     If CStr(arrSearchColumns(k)).ToUpper() = strColumn.ToUpper() Or strColumn = "*" Then
-                                        intNestedNum = intNestedNum + 1
+                                        intTermNumber = intTermNumber + 1
                                         strSearchTermsQueries(k) = createQueryFromTerms(strTerm, CStr(arrSearchColumns(k)), _
                                                                 False, _
                                                                 enuSearchTermsQueriesOperators(k), _
                                                                 blnIsNOTCondition, _
-                                                                intNestedNum)
+                                                                intTermNumber)
                                         enuSearchTermsQueriesOperators(k) = enuDefaultOperatorVariable
-                                        blnSearchTermsQueriesOperators(k) = False
+                                        blnSearchTermsQueriesStart(k) = False
                                     End If
                                 Next
                                 AddSearchTerm(strLongTerm)
@@ -1870,10 +1866,10 @@ Public ReadOnly Property LastMessage() As String
                         blnIsNOTCondition = True
                     End If
                 ElseIf CStr(chars(j)) = "|" Then
-                    If blnEscpeChar Then
+                    If blnEscapeChar Then
                         strLongTerm = strLongTerm & chars(j)
-                        blnEscpeChar = False
-                    ElseIf blnUseSpecialCharacters And Not blnIsBreakIN Then
+                        blnEscapeChar = False
+                    ElseIf blnUseSpecialCharacters And Not blnInQuotes Then
                         For k = 0 To arrSearchColumns.Count - 1
                             enuSearchTermsQueriesOperators(k) = enuCurrentOperator.Or
                         Next
@@ -1882,18 +1878,18 @@ Public ReadOnly Property LastMessage() As String
                         strLongTerm = strLongTerm & chars(j)
                     End If
                 ElseIf CStr(chars(j)) = "\" Then
-                    If blnEscpeChar Then
+                    If blnEscapeChar Then
                         strLongTerm = strLongTerm & chars(j)
-                        blnEscpeChar = False
+                        blnEscapeChar = False
                     Else
-                        blnEscpeChar = True
+                        blnEscapeChar = True
                     End If
                 ElseIf CStr(chars(j)) = "(" Or CStr(chars(j)) = ")" Then
-                    If blnIsBreakIN Then
+                    If blnInQuotes Then
                         strLongTerm = strLongTerm & chars(j)
-                    ElseIf blnEscpeChar Then
+                    ElseIf blnEscapeChar Then
                         strLongTerm = strLongTerm & chars(j)
-                        blnEscpeChar = False
+                        blnEscapeChar = False
                     Else
                         strLongTerm = strLongTerm.Trim()
                         If strLongTerm.ToUpper() = strKeywordAND.ToUpper() Then
@@ -1918,7 +1914,7 @@ Public ReadOnly Property LastMessage() As String
                             Else
                                 strColumn = "*"
                             End If
-                            strTerm = EscapeString(strLongTerm, blnIsBreakIN)
+                            strTerm = EscapeString(strLongTerm, blnInQuotes)
                             'Adds terms:
                             '1. Is not empty query part 
                             '2. Is not noise word
@@ -1928,13 +1924,13 @@ Public ReadOnly Property LastMessage() As String
                                 For k = 0 To arrSearchColumns.Count - 1
                                     'Checking for column name
                                     If CStr(arrSearchColumns(k)).ToUpper() = strColumn.ToUpper Or strColumn = "*" Then
-                                        intNestedNum = intNestedNum + 1
+                                        intTermNumber = intTermNumber + 1
                                         strSearchTermsQueries(k) = strSearchTermsQueries(k) & createQueryFromTerms(strTerm, CStr(arrSearchColumns(k)), _
                                                                 False, _
                                                                 enuSearchTermsQueriesOperators(k), _
                                                                 blnIsNOTCondition, _
-                                                                intNestedNum)
-                                        blnSearchTermsQueriesOperators(k) = False
+                                                                intTermNumber)
+                                        blnSearchTermsQueriesStart(k) = False
                                     End If
                                 Next
                                 AddSearchTerm(strLongTerm)
@@ -1955,13 +1951,13 @@ Public ReadOnly Property LastMessage() As String
                                     strSearchTermsQueries(k) = strSearchTermsQueries(k) & " NOT"
                                 End If
                                 strSearchTermsQueries(k) = strSearchTermsQueries(k) & " ("
-                                blnSearchTermsQueriesOperators(k) = True
+                                blnSearchTermsQueriesStart(k) = True
                                 blnIsNOTCondition = False
                                 enuSearchTermsQueriesOperators(k) = enuCurrentOperator.Disabled
                             ElseIf intBracketsStack(k) > 0 Then
                                 intBracketsStack(k) = intBracketsStack(k) - 1
                                 'Are we in first searched term in query part? If first term, remove parts of query like OR, NOT
-                                If blnSearchTermsQueriesOperators(k) Then
+                                If blnSearchTermsQueriesStart(k) Then
                                     ' The open bracket is already in strTempQuery: take it back from there
                                     strSearchTermsQueries(k) = strTempQuery(k).TrimEnd()
                                     strTempQuery(k) = ""
@@ -1979,17 +1975,17 @@ Public ReadOnly Property LastMessage() As String
                                 End If
                                 blnIsNOTCondition = False
                                 'Where a group was taken back at the start of the query or of its own group, no term has come yet
-                                blnSearchTermsQueriesOperators(k) = strSearchTermsQueries(k) = "" OrElse strSearchTermsQueries(k).EndsWith("(")
-                                If blnSearchTermsQueriesOperators(k) Then enuSearchTermsQueriesOperators(k) = enuCurrentOperator.Disabled Else enuSearchTermsQueriesOperators(k) = enuDefaultOperatorVariable
+                                blnSearchTermsQueriesStart(k) = strSearchTermsQueries(k) = "" OrElse strSearchTermsQueries(k).EndsWith("(")
+                                If blnSearchTermsQueriesStart(k) Then enuSearchTermsQueriesOperators(k) = enuCurrentOperator.Disabled Else enuSearchTermsQueriesOperators(k) = enuDefaultOperatorVariable
                             End If
                         Next
 
                     End If
                 ElseIf CStr(chars(j)) = ":" Then
                     strLongTerm = strLongTerm & chars(j)
-                    If blnEscpeChar Then
+                    If blnEscapeChar Then
                         strLongTerm = strLongTerm.Insert(strLongTerm.Length - 1, "\")
-                        blnEscpeChar = False
+                        blnEscapeChar = False
                     End If
                 ElseIf j = chars.Length - 1 Then
                     strLongTerm = strLongTerm & chars(j).ToString()
@@ -2016,7 +2012,7 @@ Public ReadOnly Property LastMessage() As String
                         Else
                             strColumn = "*"
                         End If
-                        strTerm = EscapeString(strLongTerm, blnIsBreakIN)
+                        strTerm = EscapeString(strLongTerm, blnInQuotes)
                         If Not strTerm = "" And strLongTerm.Length >= intMinSearchWordLength And intSearchWordsCount < intMaxSearchWordsNumber And Not (IsNoiseWord(strLongTerm)) Then
                             'Adds terms:
                             '1. Is not empty query part 
@@ -2026,11 +2022,11 @@ Public ReadOnly Property LastMessage() As String
 
                             For k = 0 To arrSearchColumns.Count - 1
                                 If CStr(arrSearchColumns(k)).ToUpper() = strColumn.ToUpper Or strColumn = "*" Then
-                                    intNestedNum = intNestedNum + 1
+                                    intTermNumber = intTermNumber + 1
                                     strSearchTermsQueries(k) = strSearchTermsQueries(k) & createQueryFromTerms(strTerm, CStr(arrSearchColumns(k)), False, _
                                                             enuSearchTermsQueriesOperators(k), _
                                                             blnIsNOTCondition, _
-                                                             intNestedNum)
+                                                             intTermNumber)
                                     ' Same as above
                                     enuSearchTermsQueriesOperators(k) = enuDefaultOperatorVariable
                                 End If

@@ -51,7 +51,7 @@ Public Class WebForm1
     End Sub
 #End Region
 
-#Region "Advaced Search Events"
+#Region "Advanced Search Events"
     Private Sub btnAdvSearch1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAdvSearch1.Click
         dgSearchResults.CurrentPageIndex = 0
         SetData()

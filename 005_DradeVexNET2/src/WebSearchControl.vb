@@ -14,7 +14,7 @@ Public Class WebSearchControl
 
 #Region "Declarations"
     'Creates list of noise words. At this point it is a list of English language words. 
-    Private _NoiseWords_ As String() = New String() { _
+    Private _DefaultNoiseWords As String() = New String() { _
        "about", "1", _
        "after", "2", _
        "all", _
@@ -1347,11 +1347,11 @@ Public Class WebSearchControl
         Dim ColumnName As String = "*"
         Dim WhereClause As String = ""
         Dim ColumnSeparatorIndex As Integer = 0
-        Dim StringBuilder As String = ""
+        Dim WhereClausePart As String = ""
         Dim WhereClausePartTerm As String = ""
-        Dim StringBuilder2Start As Boolean = False
+        Dim ColumnHasTerms As Boolean = False
         Dim WhereClauseStart As Boolean = False
-        Dim StringBuilder2 As String = ""
+        Dim CurrentTerm As String = ""
         ' Set CurrentOperator by default.
         Dim CurrentOperator As enuCurrentOperator = enuCurrentOperator.Disabled
         Dim NotOperatorExists As Boolean = False
@@ -1363,10 +1363,10 @@ Public Class WebSearchControl
         Dim k As Integer = 0
         Dim SearchExpressionCharArray() As Char
         Dim SearchArray() As String
-        Dim StringBuilder2Array() As String
+        Dim TermQueryArray() As String
         Dim BracketsArray() As Integer
         Dim CurrentOperatorArray() As enuCurrentOperator
-        Dim StringBuilder2ArrayStart() As Boolean
+        Dim GroupStartArray() As Boolean
 
         Select Case _TypeOfSearch
             Case enuTypeOfSearch.AllWords, enuTypeOfSearch.AnyWord, enuTypeOfSearch.NotContainAllWords, enuTypeOfSearch.NotContainAnyWord
@@ -1385,7 +1385,7 @@ Public Class WebSearchControl
                         WhereClause &= CheckColumnName(_SearchColumnsNameArray.Item(j))
                     Next
                     WhereClause &= ") AGAINST ('"
-                    StringBuilder = ""
+                    WhereClausePart = ""
                     'Get the search words filters
                     For j = 0 To SearchExpressionStringArray.Length - 1
                         If _UseColumnsFilter Then
@@ -1421,29 +1421,29 @@ Public Class WebSearchControl
                                 If iCount = _MaxSearchWordsNumber Then
                                     Exit For
                                 End If
-                                If StringBuilder <> "" Then
-                                    StringBuilder &= ", "
+                                If WhereClausePart <> "" Then
+                                    WhereClausePart &= ", "
                                 End If
                                 If _TypeOfSearch = enuTypeOfSearch.AllWords Or _TypeOfSearch = enuTypeOfSearch.NotContainAllWords Then
-                                    StringBuilder &= "+"
+                                    WhereClausePart &= "+"
                                 End If ' A term without + is optional: a row with any of them matches
                                 ' Add the term to search terms collection
                                 AddSearchTerm(SearchExpressionStringArray(j))
                                 iCount = iCount + 1
-                                StringBuilder &= WhereClausePartTerm
+                                WhereClausePart &= WhereClausePartTerm
                                 iWordsCount = iWordsCount + 1
                             End If
                         End If
                     Next
-                    StringBuilder &= "' IN BOOLEAN MODE)"
-                    WhereClause &= StringBuilder
+                    WhereClausePart &= "' IN BOOLEAN MODE)"
+                    WhereClause &= WhereClausePart
                     ' Single column (More columns names defined in individual WHERE clause)
                 Else
                     For j = 0 To _SearchColumnsNameArray.Count - 1
-                        StringBuilder = ""
+                        WhereClausePart = ""
                         SearchExpressionStringArray = LocalSearchString.Split(" ")
                         ColumnName = "*"
-                        StringBuilder2Start = False
+                        ColumnHasTerms = False
                         iCount = 0
                         For k = 0 To SearchExpressionStringArray.Length - 1
                             SearchExpressionStringArray(k) = SearchExpressionStringArray(k).Trim
@@ -1476,7 +1476,7 @@ Public Class WebSearchControl
                                 End If
                                 WhereClausePartTerm = GetValidWordString(SearchExpressionStringArray(k), Quote)
                                 If WhereClausePartTerm <> "" And Not IsNoiseWord(SearchExpressionStringArray(k)) And SearchExpressionStringArray(k).Length >= _MinSearchWordLength And iCount < _MaxSearchWordsNumber AndAlso (_SearchColumnsNameArray.Item(j).ToUpper = ColumnName.ToUpper Or ColumnName = "*") Then
-                                    If StringBuilder2Start Then
+                                    If ColumnHasTerms Then
                                         If _TypeOfSearch = enuTypeOfSearch.AllWords Or _TypeOfSearch = enuTypeOfSearch.NotContainAllWords Then
                                             CurrentOperator = enuCurrentOperator.AND
                                         ElseIf _TypeOfSearch = enuTypeOfSearch.AnyWord Or _TypeOfSearch = enuTypeOfSearch.NotContainAnyWord Then
@@ -1491,15 +1491,15 @@ Public Class WebSearchControl
                                     End If
                                     iWordsCount = iWordsCount + 1
 
-                                    StringBuilder &= WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(j), False, CurrentOperator, NotOperatorExists, iWordsCount)
+                                    WhereClausePart &= WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(j), False, CurrentOperator, NotOperatorExists, iWordsCount)
 
                                     AddSearchTerm(SearchExpressionStringArray(k))
                                     iCount = iCount + 1
-                                    StringBuilder2Start = True
+                                    ColumnHasTerms = True
                                 End If
                             End If
                         Next
-                        If StringBuilder.Trim <> "" Then
+                        If WhereClausePart.Trim <> "" Then
                             If WhereClauseStart Then
                                 If WhatColumns = enuWhatColumns.AnyColumn Then
                                     WhereClause &= " OR "
@@ -1507,7 +1507,7 @@ Public Class WebSearchControl
                                     WhereClause &= " AND "
                                 End If
                             End If
-                            WhereClause &= " ( " & StringBuilder & " ) "
+                            WhereClause &= " ( " & WhereClausePart & " ) "
                             WhereClauseStart = True
                         End If
                     Next
@@ -1515,8 +1515,8 @@ Public Class WebSearchControl
             Case enuTypeOfSearch.ExactPhrase, enuTypeOfSearch.NotContainPhrase
                 If _TypeOfSearch = enuTypeOfSearch.ExactPhrase Or _SearchingLogic = enuSearchingLogic.Boolean Then
                     For j = 0 To _SearchColumnsNameArray.Count - 1
-                        StringBuilder = ""
-                        StringBuilder2Start = False
+                        WhereClausePart = ""
+                        ColumnHasTerms = False
                         WhereClausePartTerm = GetValidWordString(LocalSearchString, True)
                         If WhereClausePartTerm <> "" And Not IsNoiseWord(LocalSearchString) And LocalSearchString.Length >= _MinSearchWordLength Then
                             If _TypeOfSearch = enuTypeOfSearch.ExactPhrase Then
@@ -1524,10 +1524,10 @@ Public Class WebSearchControl
                             Else
                                 NotOperatorExists = True
                             End If
-                            StringBuilder = WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(j), True, enuCurrentOperator.Disabled, NotOperatorExists, 2)
+                            WhereClausePart = WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(j), True, enuCurrentOperator.Disabled, NotOperatorExists, 2)
                             AddSearchTerm(LocalSearchString)
                         End If
-                        If StringBuilder.Trim <> "" Then
+                        If WhereClausePart.Trim <> "" Then
                             If WhereClauseStart Then
                                 If WhatColumns = enuWhatColumns.AnyColumn Then
                                     WhereClause &= " OR "
@@ -1535,7 +1535,7 @@ Public Class WebSearchControl
                                     WhereClause &= " AND "
                                 End If
                             End If
-                            WhereClause &= " ( " & StringBuilder & " ) "
+                            WhereClause &= " ( " & WhereClausePart & " ) "
                             WhereClauseStart = True
                         End If
                     Next
@@ -1543,16 +1543,16 @@ Public Class WebSearchControl
                 End If
             Case enuTypeOfSearch.Expression
                 SearchExpressionCharArray = LocalSearchString.ToCharArray
-                Dim iSearchWordsCount As Integer = _SearchColumnsNameArray.Count
-                ReDim StringBuilder2Array(iSearchWordsCount)
-                ReDim SearchArray(iSearchWordsCount)
-                ReDim BracketsArray(iSearchWordsCount)
-                ReDim CurrentOperatorArray(iSearchWordsCount)
-                ReDim StringBuilder2ArrayStart(iSearchWordsCount)
+                Dim iSearchColumnsCount As Integer = _SearchColumnsNameArray.Count
+                ReDim TermQueryArray(iSearchColumnsCount)
+                ReDim SearchArray(iSearchColumnsCount)
+                ReDim BracketsArray(iSearchColumnsCount)
+                ReDim CurrentOperatorArray(iSearchColumnsCount)
+                ReDim GroupStartArray(iSearchColumnsCount)
                 ' Clear operators.
                 For j = 0 To _SearchColumnsNameArray.Count - 1
                     CurrentOperatorArray(j) = enuCurrentOperator.Disabled
-                    StringBuilder2ArrayStart(j) = True
+                    GroupStartArray(j) = True
                 Next
                 ' Search for each character == char.
                 For j = 0 To SearchExpressionCharArray.Length - 1
@@ -1562,126 +1562,126 @@ Public Class WebSearchControl
                             ' Expression must be inside quote and without any operators.
                             If Quote Then
                                 ' Closing quote character.
-                                If StringBuilder2 <> "" Then
+                                If CurrentTerm <> "" Then
                                     If _UseColumnsFilter Then
-                                        GetColumnName(StringBuilder2, ColumnName, j, SearchExpressionCharArray)
+                                        GetColumnName(CurrentTerm, ColumnName, j, SearchExpressionCharArray)
                                     Else
                                         ColumnName = "*"
                                     End If
-                                    WhereClausePartTerm = GetValidWordString(StringBuilder2, Quote)
-                                    If WhereClausePartTerm <> "" And StringBuilder2.Length >= _MinSearchWordLength And iCount < _MaxSearchWordsNumber And Not IsNoiseWord(StringBuilder2) Then
+                                    WhereClausePartTerm = GetValidWordString(CurrentTerm, Quote)
+                                    If WhereClausePartTerm <> "" And CurrentTerm.Length >= _MinSearchWordLength And iCount < _MaxSearchWordsNumber And Not IsNoiseWord(CurrentTerm) Then
                                         For k = 0 To _SearchColumnsNameArray.Count - 1
                                             If _SearchColumnsNameArray.Item(k).ToUpper = ColumnName.ToUpper Or ColumnName = "*" Then
                                                 iWordsCount = iWordsCount + 1
-                                                StringBuilder2Array(k) = WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(k), True, CurrentOperatorArray(k), NotOperatorExists, iWordsCount)
+                                                TermQueryArray(k) = WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(k), True, CurrentOperatorArray(k), NotOperatorExists, iWordsCount)
                                                 CurrentOperatorArray(k) = _DefaultOperator
-                                                StringBuilder2ArrayStart(k) = False
+                                                GroupStartArray(k) = False
                                             End If
                                         Next
-                                        AddSearchTerm(StringBuilder2)
+                                        AddSearchTerm(CurrentTerm)
                                         iCount = iCount + 1
                                         NotOperatorExists = False
                                     End If
                                 End If
                                 Quote = False
-                                StringBuilder2 = ""
+                                CurrentTerm = ""
                             Else
                                 ' Opening quote character.
                                 Quote = True
                             End If
                         Else
                             ' Quote char is preceded by valid backslash.
-                            StringBuilder2 &= SearchExpressionCharArray(j)
+                            CurrentTerm &= SearchExpressionCharArray(j)
                             DoubleBackslash = False
                         End If
                     ElseIf Quote Then
                         ' Expression must be inside the quote and without any operators.
-                        StringBuilder2 &= SearchExpressionCharArray(j)
+                        CurrentTerm &= SearchExpressionCharArray(j)
                     ElseIf SearchExpressionCharArray(j) = " " Then
                         'White space character.
 
                         ' Trim search expression. Backslash is an escape character. 
                         ' Set boolean operator if necessary.
-                        StringBuilder2 = StringBuilder2.Trim
-                        If StringBuilder2.ToUpper = _KeywordAND.ToUpper Then
-                            StringBuilder2 = ""
+                        CurrentTerm = CurrentTerm.Trim
+                        If CurrentTerm.ToUpper = _KeywordAND.ToUpper Then
+                            CurrentTerm = ""
                             ' Set boolean AND operator if necessary.
                             For k = 0 To _SearchColumnsNameArray.Count - 1
                                 CurrentOperatorArray(k) = enuCurrentOperator.AND
                             Next
-                        ElseIf StringBuilder2.ToUpper = _KeywordOR.ToUpper Then
-                            StringBuilder2 = ""
+                        ElseIf CurrentTerm.ToUpper = _KeywordOR.ToUpper Then
+                            CurrentTerm = ""
                             ' Set boolean OR operator if necessary.
                             For k = 0 To _SearchColumnsNameArray.Count - 1
                                 CurrentOperatorArray(k) = enuCurrentOperator.OR
                             Next
-                        ElseIf StringBuilder2.ToUpper = _KeywordNot.ToUpper Then
-                            StringBuilder2 = ""
+                        ElseIf CurrentTerm.ToUpper = _KeywordNot.ToUpper Then
+                            CurrentTerm = ""
                             ' Set boolean NOT operator if necessary.
                             NotOperatorExists = True
-                        ElseIf StringBuilder2 <> "" Then
+                        ElseIf CurrentTerm <> "" Then
                             If _UseColumnsFilter Then
-                                GetColumnName(StringBuilder2, ColumnName, j, SearchExpressionCharArray)
+                                GetColumnName(CurrentTerm, ColumnName, j, SearchExpressionCharArray)
                             Else
                                 ColumnName = "*"
                             End If
-                            WhereClausePartTerm = GetValidWordString(StringBuilder2, Quote)
-                            If WhereClausePartTerm <> "" And StringBuilder2.Length >= _MinSearchWordLength And iCount < _MaxSearchWordsNumber And Not IsNoiseWord(StringBuilder2) Then
+                            WhereClausePartTerm = GetValidWordString(CurrentTerm, Quote)
+                            If WhereClausePartTerm <> "" And CurrentTerm.Length >= _MinSearchWordLength And iCount < _MaxSearchWordsNumber And Not IsNoiseWord(CurrentTerm) Then
                                 For k = 0 To _SearchColumnsNameArray.Count - 1
                                     If _SearchColumnsNameArray.Item(k).ToUpper = ColumnName.ToUpper Or ColumnName = "*" Then
                                         iWordsCount = iWordsCount + 1
-                                        StringBuilder2Array(k) = WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(k), False, CurrentOperatorArray(k), NotOperatorExists, iWordsCount)
+                                        TermQueryArray(k) = WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(k), False, CurrentOperatorArray(k), NotOperatorExists, iWordsCount)
                                         CurrentOperatorArray(k) = _DefaultOperator
-                                        StringBuilder2ArrayStart(k) = False
+                                        GroupStartArray(k) = False
                                     End If
                                 Next
-                                AddSearchTerm(StringBuilder2)
+                                AddSearchTerm(CurrentTerm)
                                 iCount = iCount + 1
                                 NotOperatorExists = False
                             End If
-                            StringBuilder2 = ""
+                            CurrentTerm = ""
                         Else
-                            StringBuilder2 = ""
+                            CurrentTerm = ""
                         End If
                         DoubleBackslash = False
                         ' Plus char. AND operator. Pipe char. OR operator.
                     ElseIf SearchExpressionCharArray(j) = "+" Or SearchExpressionCharArray(j) = "|" Then
                         If DoubleBackslash Then
-                            StringBuilder2 &= SearchExpressionCharArray(j)
+                            CurrentTerm &= SearchExpressionCharArray(j)
                             DoubleBackslash = False
                         ElseIf Quote Then
-                            StringBuilder2 &= SearchExpressionCharArray(j)
+                            CurrentTerm &= SearchExpressionCharArray(j)
                         ElseIf _UseSpecialCharacters Then
-                            StringBuilder2 = StringBuilder2.Trim
-                            If StringBuilder2.ToUpper = _KeywordAND.ToUpper Then
-                                StringBuilder2 = ""
-                            ElseIf StringBuilder2.ToUpper = _KeywordOR.ToUpper Then
-                                StringBuilder2 = ""
-                            ElseIf StringBuilder2.ToUpper = _KeywordNot.ToUpper Then
-                                StringBuilder2 = ""
+                            CurrentTerm = CurrentTerm.Trim
+                            If CurrentTerm.ToUpper = _KeywordAND.ToUpper Then
+                                CurrentTerm = ""
+                            ElseIf CurrentTerm.ToUpper = _KeywordOR.ToUpper Then
+                                CurrentTerm = ""
+                            ElseIf CurrentTerm.ToUpper = _KeywordNot.ToUpper Then
+                                CurrentTerm = ""
                                 NotOperatorExists = True
-                            ElseIf StringBuilder2 <> "" Then
+                            ElseIf CurrentTerm <> "" Then
                                 If _UseColumnsFilter Then
-                                    GetColumnName(StringBuilder2, ColumnName, j, SearchExpressionCharArray)
+                                    GetColumnName(CurrentTerm, ColumnName, j, SearchExpressionCharArray)
                                 Else
                                     ColumnName = "*"
                                 End If
-                                WhereClausePartTerm = GetValidWordString(StringBuilder2, Quote)
-                                If WhereClausePartTerm <> "" And StringBuilder2.Length >= _MinSearchWordLength And iCount < _MaxSearchWordsNumber And Not IsNoiseWord(StringBuilder2) Then
+                                WhereClausePartTerm = GetValidWordString(CurrentTerm, Quote)
+                                If WhereClausePartTerm <> "" And CurrentTerm.Length >= _MinSearchWordLength And iCount < _MaxSearchWordsNumber And Not IsNoiseWord(CurrentTerm) Then
                                     For k = 0 To _SearchColumnsNameArray.Count - 1
                                         If _SearchColumnsNameArray.Item(k).ToUpper = ColumnName.ToUpper Or ColumnName = "*" Then
                                             iWordsCount = iWordsCount + 1
-                                            StringBuilder2Array(k) = WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(k), False, CurrentOperatorArray(k), NotOperatorExists, iWordsCount)
-                                            StringBuilder2ArrayStart(k) = False
+                                            TermQueryArray(k) = WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(k), False, CurrentOperatorArray(k), NotOperatorExists, iWordsCount)
+                                            GroupStartArray(k) = False
                                             CurrentOperatorArray(k) = _DefaultOperator
                                         End If
                                     Next
-                                    AddSearchTerm(StringBuilder2)
+                                    AddSearchTerm(CurrentTerm)
                                     iCount = iCount + 1
                                     NotOperatorExists = False
                                 End If
                             End If
-                            StringBuilder2 = ""
+                            CurrentTerm = ""
                             For k = 0 To _SearchColumnsNameArray.Count - 1
                                 If SearchExpressionCharArray(j) = "+" Then
                                     CurrentOperatorArray(k) = enuCurrentOperator.AND
@@ -1690,59 +1690,59 @@ Public Class WebSearchControl
                                 End If
                             Next
                         Else
-                            StringBuilder2 &= SearchExpressionCharArray(j)
+                            CurrentTerm &= SearchExpressionCharArray(j)
                         End If
                         ' Minus char. NOT operator.
                     ElseIf SearchExpressionCharArray(j) = "-" Then
                         If DoubleBackslash Then
-                            StringBuilder2 &= SearchExpressionCharArray(j)
+                            CurrentTerm &= SearchExpressionCharArray(j)
                             DoubleBackslash = False
                         ElseIf Quote Then
-                            StringBuilder2 &= SearchExpressionCharArray(j)
+                            CurrentTerm &= SearchExpressionCharArray(j)
                         ElseIf _UseSpecialCharacters = False Then
-                            StringBuilder2 &= SearchExpressionCharArray(j)
+                            CurrentTerm &= SearchExpressionCharArray(j)
                         Else
-                            StringBuilder2 = StringBuilder2.Trim
-                            If StringBuilder2.ToUpper = _KeywordAND.ToUpper Then
-                                StringBuilder2 = ""
+                            CurrentTerm = CurrentTerm.Trim
+                            If CurrentTerm.ToUpper = _KeywordAND.ToUpper Then
+                                CurrentTerm = ""
                                 For k = 0 To _SearchColumnsNameArray.Count - 1
                                     CurrentOperatorArray(k) = enuCurrentOperator.AND
                                 Next
-                            ElseIf StringBuilder2.ToUpper = _KeywordOR.ToUpper Then
-                                StringBuilder2 = ""
+                            ElseIf CurrentTerm.ToUpper = _KeywordOR.ToUpper Then
+                                CurrentTerm = ""
                                 For k = 0 To _SearchColumnsNameArray.Count - 1
                                     CurrentOperatorArray(k) = enuCurrentOperator.OR
                                 Next
-                            ElseIf StringBuilder2.ToUpper = _KeywordNot.ToUpper Then
-                                StringBuilder2 = ""
+                            ElseIf CurrentTerm.ToUpper = _KeywordNot.ToUpper Then
+                                CurrentTerm = ""
                                 NotOperatorExists = True
-                            ElseIf StringBuilder2 <> "" Then
+                            ElseIf CurrentTerm <> "" Then
                                 If _UseColumnsFilter Then
-                                    GetColumnName(StringBuilder2, ColumnName, j, SearchExpressionCharArray)
+                                    GetColumnName(CurrentTerm, ColumnName, j, SearchExpressionCharArray)
                                 Else
                                     ColumnName = "*"
                                 End If
-                                WhereClausePartTerm = GetValidWordString(StringBuilder2, Quote)
-                                If WhereClausePartTerm <> "" And StringBuilder2.Length >= _MinSearchWordLength And iCount < _MaxSearchWordsNumber And Not IsNoiseWord(StringBuilder2) Then
+                                WhereClausePartTerm = GetValidWordString(CurrentTerm, Quote)
+                                If WhereClausePartTerm <> "" And CurrentTerm.Length >= _MinSearchWordLength And iCount < _MaxSearchWordsNumber And Not IsNoiseWord(CurrentTerm) Then
                                     For k = 0 To _SearchColumnsNameArray.Count - 1
                                         If _SearchColumnsNameArray.Item(k).ToUpper = ColumnName.ToUpper Or ColumnName = "*" Then
                                             iWordsCount = iWordsCount + 1
-                                            StringBuilder2Array(k) = WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(k), False, CurrentOperatorArray(k), NotOperatorExists, iWordsCount)
+                                            TermQueryArray(k) = WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(k), False, CurrentOperatorArray(k), NotOperatorExists, iWordsCount)
                                             CurrentOperatorArray(k) = _DefaultOperator
-                                            StringBuilder2ArrayStart(k) = False
+                                            GroupStartArray(k) = False
                                         End If
                                     Next
-                                    AddSearchTerm(StringBuilder2)
+                                    AddSearchTerm(CurrentTerm)
                                     iCount = iCount + 1
                                 End If
                             End If
-                            StringBuilder2 = ""
+                            CurrentTerm = ""
                             NotOperatorExists = True
                         End If
                         ' Backslash char.
                     ElseIf SearchExpressionCharArray(j) = "\" Then
                         If DoubleBackslash Then
-                            StringBuilder2 &= SearchExpressionCharArray(j)
+                            CurrentTerm &= SearchExpressionCharArray(j)
                             DoubleBackslash = False
                         Else
                             DoubleBackslash = True
@@ -1750,86 +1750,86 @@ Public Class WebSearchControl
                         ' Bracket char. Must be outside of Quote.
                     ElseIf (SearchExpressionCharArray(j) = "(") Or (SearchExpressionCharArray(j) = ")") Then
                         If Quote Then
-                            StringBuilder2 &= SearchExpressionCharArray(j)
+                            CurrentTerm &= SearchExpressionCharArray(j)
                         ElseIf DoubleBackslash Then
-                            StringBuilder2 &= SearchExpressionCharArray(j)
+                            CurrentTerm &= SearchExpressionCharArray(j)
                             DoubleBackslash = False
                         Else
                             ' Trim search expression. Backslash is an escape character. 
                             ' Set boolean operator if necessary.
-                            StringBuilder2 = StringBuilder2.Trim
-                            If StringBuilder2.ToUpper = _KeywordAND.ToUpper Then
-                                StringBuilder2 = ""
+                            CurrentTerm = CurrentTerm.Trim
+                            If CurrentTerm.ToUpper = _KeywordAND.ToUpper Then
+                                CurrentTerm = ""
                                 ' Set boolean AND operator if necessary.
                                 For k = 0 To _SearchColumnsNameArray.Count - 1
                                     CurrentOperatorArray(k) = enuCurrentOperator.AND
                                 Next
-                            ElseIf StringBuilder2.ToUpper = _KeywordOR.ToUpper Then
-                                StringBuilder2 = ""
+                            ElseIf CurrentTerm.ToUpper = _KeywordOR.ToUpper Then
+                                CurrentTerm = ""
                                 ' Set boolean OR operator if necessary.
                                 For k = 0 To _SearchColumnsNameArray.Count - 1
                                     CurrentOperatorArray(k) = enuCurrentOperator.OR
                                 Next
-                            ElseIf StringBuilder2.ToUpper = _KeywordNot.ToUpper Then
-                                StringBuilder2 = ""
+                            ElseIf CurrentTerm.ToUpper = _KeywordNot.ToUpper Then
+                                CurrentTerm = ""
                                 NotOperatorExists = True
-                            ElseIf StringBuilder2 <> "" Then
+                            ElseIf CurrentTerm <> "" Then
                                 If _UseColumnsFilter Then
-                                    GetColumnName(StringBuilder2, ColumnName, j, SearchExpressionCharArray)
+                                    GetColumnName(CurrentTerm, ColumnName, j, SearchExpressionCharArray)
                                 Else
                                     ColumnName = "*"
                                 End If
-                                WhereClausePartTerm = GetValidWordString(StringBuilder2, Quote)
-                                If WhereClausePartTerm <> "" And StringBuilder2.Length >= _MinSearchWordLength And iCount < _MaxSearchWordsNumber And Not IsNoiseWord(StringBuilder2) Then
+                                WhereClausePartTerm = GetValidWordString(CurrentTerm, Quote)
+                                If WhereClausePartTerm <> "" And CurrentTerm.Length >= _MinSearchWordLength And iCount < _MaxSearchWordsNumber And Not IsNoiseWord(CurrentTerm) Then
                                     For k = 0 To _SearchColumnsNameArray.Count - 1
                                         If _SearchColumnsNameArray.Item(k).ToUpper = ColumnName.ToUpper Or ColumnName = "*" Then
                                             iWordsCount = iWordsCount + 1
-                                            StringBuilder2Array(k) = StringBuilder2Array(k) & WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(k), False, CurrentOperatorArray(k), NotOperatorExists, iWordsCount)
-                                            StringBuilder2ArrayStart(k) = False
+                                            TermQueryArray(k) = TermQueryArray(k) & WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(k), False, CurrentOperatorArray(k), NotOperatorExists, iWordsCount)
+                                            GroupStartArray(k) = False
                                             CurrentOperatorArray(k) = _DefaultOperator
                                         End If
                                     Next
-                                    AddSearchTerm(StringBuilder2)
+                                    AddSearchTerm(CurrentTerm)
                                     iCount = iCount + 1
                                     NotOperatorExists = False
                                 End If
                             End If
-                            StringBuilder2 = ""
+                            CurrentTerm = ""
                             For k = 0 To _SearchColumnsNameArray.Count - 1
                                 If SearchExpressionCharArray(j) = "(" Then
                                     BracketsArray(k) = BracketsArray(k) + 1
                                     If CurrentOperatorArray(k) = enuCurrentOperator.AND Then
-                                        StringBuilder2Array(k) = StringBuilder2Array(k) & " AND"
+                                        TermQueryArray(k) = TermQueryArray(k) & " AND"
                                     ElseIf CurrentOperatorArray(k) = enuCurrentOperator.OR Then
-                                        StringBuilder2Array(k) = StringBuilder2Array(k) & " OR"
+                                        TermQueryArray(k) = TermQueryArray(k) & " OR"
                                     End If
                                     ' Set NOT operator before opening bracket 
-                                    If NotOperatorExists Then StringBuilder2Array(k) = StringBuilder2Array(k) & " NOT"
-                                    StringBuilder2Array(k) = StringBuilder2Array(k) & " ("
-                                    StringBuilder2ArrayStart(k) = True
+                                    If NotOperatorExists Then TermQueryArray(k) = TermQueryArray(k) & " NOT"
+                                    TermQueryArray(k) = TermQueryArray(k) & " ("
+                                    GroupStartArray(k) = True
                                     CurrentOperatorArray(k) = enuCurrentOperator.Disabled
                                 ElseIf BracketsArray(k) > 0 Then
                                     BracketsArray(k) = BracketsArray(k) - 1
-                                    If StringBuilder2ArrayStart(k) Then
+                                    If GroupStartArray(k) Then
                                         ' The open bracket is already in SearchArray: take it back from there
-                                        StringBuilder2Array(k) = SearchArray(k).TrimEnd()
+                                        TermQueryArray(k) = SearchArray(k).TrimEnd()
                                         SearchArray(k) = ""
-                                        StringBuilder2Array(k) = StringBuilder2Array(k).TrimEnd("(").TrimEnd()
-                                        If StringBuilder2Array(k).EndsWith(" NOT") Then
-                                            StringBuilder2Array(k) = StringBuilder2Array(k).Substring(0, StringBuilder2Array(k).Length - 4)
+                                        TermQueryArray(k) = TermQueryArray(k).TrimEnd("(").TrimEnd()
+                                        If TermQueryArray(k).EndsWith(" NOT") Then
+                                            TermQueryArray(k) = TermQueryArray(k).Substring(0, TermQueryArray(k).Length - 4)
                                         End If
-                                        If StringBuilder2Array(k).EndsWith(" AND") Then
-                                            StringBuilder2Array(k) = StringBuilder2Array(k).Substring(0, StringBuilder2Array(k).Length - 4)
-                                        ElseIf StringBuilder2Array(k).EndsWith(" OR") Then
-                                            StringBuilder2Array(k) = StringBuilder2Array(k).Substring(0, StringBuilder2Array(k).Length - 3)
+                                        If TermQueryArray(k).EndsWith(" AND") Then
+                                            TermQueryArray(k) = TermQueryArray(k).Substring(0, TermQueryArray(k).Length - 4)
+                                        ElseIf TermQueryArray(k).EndsWith(" OR") Then
+                                            TermQueryArray(k) = TermQueryArray(k).Substring(0, TermQueryArray(k).Length - 3)
                                         End If
                                     Else
-                                        StringBuilder2Array(k) = StringBuilder2Array(k) & " )"
+                                        TermQueryArray(k) = TermQueryArray(k) & " )"
                                     End If
                                     NotOperatorExists = False
                                     ' Where a group was taken back at the start of the clause or of its own group, no term has come yet
-                                    StringBuilder2ArrayStart(k) = StringBuilder2Array(k) = "" OrElse StringBuilder2Array(k).EndsWith("(")
-                                    If StringBuilder2ArrayStart(k) Then CurrentOperatorArray(k) = enuCurrentOperator.Disabled Else CurrentOperatorArray(k) = _DefaultOperator
+                                    GroupStartArray(k) = TermQueryArray(k) = "" OrElse TermQueryArray(k).EndsWith("(")
+                                    If GroupStartArray(k) Then CurrentOperatorArray(k) = enuCurrentOperator.Disabled Else CurrentOperatorArray(k) = _DefaultOperator
                                 End If
                             Next
                             NotOperatorExists = False
@@ -1838,57 +1838,57 @@ Public Class WebSearchControl
                         ' Backslash is used to escape that char. (\:)
                         ' Must be outside of Quote.
                     ElseIf SearchExpressionCharArray(j) = ":" Then
-                        StringBuilder2 &= SearchExpressionCharArray(j)
+                        CurrentTerm &= SearchExpressionCharArray(j)
                         If DoubleBackslash Then
-                            StringBuilder2 = StringBuilder2.Insert(StringBuilder2.Length - 1, "\")
+                            CurrentTerm = CurrentTerm.Insert(CurrentTerm.Length - 1, "\")
                             DoubleBackslash = False
                         End If
                     ElseIf j = SearchExpressionCharArray.Length - 1 Then
                         ' Word String (Last string char).
-                        StringBuilder2 &= SearchExpressionCharArray(j).ToString
-                        StringBuilder2 = StringBuilder2.Trim
-                        If StringBuilder2.ToUpper = _KeywordAND.ToUpper Then
-                            StringBuilder2 = ""
+                        CurrentTerm &= SearchExpressionCharArray(j).ToString
+                        CurrentTerm = CurrentTerm.Trim
+                        If CurrentTerm.ToUpper = _KeywordAND.ToUpper Then
+                            CurrentTerm = ""
                             ' Set boolean AND operator if necessary.
                             For k = 0 To _SearchColumnsNameArray.Count - 1
                                 CurrentOperatorArray(k) = enuCurrentOperator.AND
                             Next
-                        ElseIf StringBuilder2.ToUpper = _KeywordOR.ToUpper Then
-                            StringBuilder2 = ""
+                        ElseIf CurrentTerm.ToUpper = _KeywordOR.ToUpper Then
+                            CurrentTerm = ""
                             ' Set boolean OR operator if necessary.
                             For k = 0 To _SearchColumnsNameArray.Count - 1
                                 CurrentOperatorArray(k) = enuCurrentOperator.OR
                             Next
-                        ElseIf StringBuilder2.ToUpper = _KeywordNot.ToUpper Then
-                            StringBuilder2 = ""
+                        ElseIf CurrentTerm.ToUpper = _KeywordNot.ToUpper Then
+                            CurrentTerm = ""
                             NotOperatorExists = True
-                        ElseIf StringBuilder2 <> "" Then
+                        ElseIf CurrentTerm <> "" Then
                             If _UseColumnsFilter Then
-                                GetColumnName(StringBuilder2, ColumnName, j, SearchExpressionCharArray)
+                                GetColumnName(CurrentTerm, ColumnName, j, SearchExpressionCharArray)
                             Else
                                 ColumnName = "*"
                             End If
-                            WhereClausePartTerm = GetValidWordString(StringBuilder2, Quote)
-                            If WhereClausePartTerm <> "" And StringBuilder2.Length >= _MinSearchWordLength And iCount < _MaxSearchWordsNumber And Not IsNoiseWord(StringBuilder2) Then
+                            WhereClausePartTerm = GetValidWordString(CurrentTerm, Quote)
+                            If WhereClausePartTerm <> "" And CurrentTerm.Length >= _MinSearchWordLength And iCount < _MaxSearchWordsNumber And Not IsNoiseWord(CurrentTerm) Then
                                 For k = 0 To _SearchColumnsNameArray.Count - 1
                                     If _SearchColumnsNameArray.Item(k).ToUpper = ColumnName.ToUpper Or ColumnName = "*" Then
                                         iWordsCount = iWordsCount + 1
-                                        StringBuilder2Array(k) = StringBuilder2Array(k) & WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(k), False, CurrentOperatorArray(k), NotOperatorExists, iWordsCount)
+                                        TermQueryArray(k) = TermQueryArray(k) & WriteSearchTerm(WhereClausePartTerm, _SearchColumnsNameArray.Item(k), False, CurrentOperatorArray(k), NotOperatorExists, iWordsCount)
                                         CurrentOperatorArray(k) = _DefaultOperator
                                     End If
                                 Next
-                                AddSearchTerm(StringBuilder2)
+                                AddSearchTerm(CurrentTerm)
                                 iCount = iCount + 1
                             End If
                         End If
                         ' Regular char.
                     Else
-                        StringBuilder2 &= SearchExpressionCharArray(j).ToString
+                        CurrentTerm &= SearchExpressionCharArray(j).ToString
                     End If
                     For k = 0 To _SearchColumnsNameArray.Count - 1
-                        If StringBuilder2Array(k) <> "" Then
-                            SearchArray(k) = SearchArray(k) & StringBuilder2Array(k)
-                            StringBuilder2Array(k) = ""
+                        If TermQueryArray(k) <> "" Then
+                            SearchArray(k) = SearchArray(k) & TermQueryArray(k)
+                            TermQueryArray(k) = ""
                         End If
                     Next
                 Next
@@ -1934,7 +1934,7 @@ Public Class WebSearchControl
     Public Sub New()
         ' Add validation key to assembly for licensing.
         LicenseManager.Validate(GetType(WebSearchControl))
-        _NoiseWordsCollection.AddRange(_NoiseWords_)
+        _NoiseWordsCollection.AddRange(_DefaultNoiseWords)
     End Sub
 
 #Region "Properties"

@@ -1826,7 +1826,6 @@ Public Class WebSearchControl
                                     Else
                                         TermQueryArray(k) = TermQueryArray(k) & " )"
                                     End If
-                                    NotOperatorExists = False
                                     ' Where a group was taken back at the start of the clause or of its own group, no term has come yet
                                     GroupStartArray(k) = TermQueryArray(k) = "" OrElse TermQueryArray(k).EndsWith("(")
                                     If GroupStartArray(k) Then CurrentOperatorArray(k) = enuCurrentOperator.Disabled Else CurrentOperatorArray(k) = _DefaultOperator

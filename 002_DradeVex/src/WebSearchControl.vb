@@ -1952,7 +1952,6 @@ Public ReadOnly Property LastMessage() As String
                                 End If
                                 strSearchTermsQueries(k) = strSearchTermsQueries(k) & " ("
                                 blnSearchTermsQueriesStart(k) = True
-                                blnIsNOTCondition = False
                                 enuSearchTermsQueriesOperators(k) = enuCurrentOperator.Disabled
                             ElseIf intBracketsStack(k) > 0 Then
                                 intBracketsStack(k) = intBracketsStack(k) - 1
@@ -1973,12 +1972,12 @@ Public ReadOnly Property LastMessage() As String
                                 Else
                                     strSearchTermsQueries(k) = strSearchTermsQueries(k) & " )"
                                 End If
-                                blnIsNOTCondition = False
                                 'Where a group was taken back at the start of the query or of its own group, no term has come yet
                                 blnSearchTermsQueriesStart(k) = strSearchTermsQueries(k) = "" OrElse strSearchTermsQueries(k).EndsWith("(")
                                 If blnSearchTermsQueriesStart(k) Then enuSearchTermsQueriesOperators(k) = enuCurrentOperator.Disabled Else enuSearchTermsQueriesOperators(k) = enuDefaultOperatorVariable
                             End If
                         Next
+                        blnIsNOTCondition = False
 
                     End If
                 ElseIf CStr(chars(j)) = ":" Then
